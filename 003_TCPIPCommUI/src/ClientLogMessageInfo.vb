@@ -1,0 +1,64 @@
+Public Class ClientLogMessageInfo
+    Private prvLogDateTime As DateTime
+    Private prvRecDateTime As DateTime
+    Private prvCliIPAddr As String
+    Private prvAppId As String
+    Private prvLogType As String
+    Private prvLogMsg As String
+    Public ReadOnly Property GetOriginalDateTime() As DateTime
+        Get
+            Return prvLogDateTime
+        End Get
+    End Property
+    Public ReadOnly Property GetReceivedDateTime() As DateTime
+        Get
+            Return prvRecDateTime
+        End Get
+    End Property
+    Public ReadOnly Property GetClientIPAddress() As String
+        Get
+            Return prvCliIPAddr
+        End Get
+    End Property
+    Public ReadOnly Property GetApplicationId() As String
+        Get
+            Return prvAppId
+        End Get
+    End Property
+    Public ReadOnly Property GetLogType() As String
+        Get
+            Return prvLogType
+        End Get
+    End Property
+    Public ReadOnly Property GetLogMessage() As String
+        Get
+            Return prvLogMsg
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The received time is taken at construction, and source and app id are fixed local values;
+    ''' the type and message must not be Nothing because they are trimmed.
+    ''' </summary>
+    Public Sub New(whatODate As DateTime, whatLogType As String, whatLogMsg As String)
+        prvLogDateTime = whatODate
+        prvRecDateTime = Now
+        prvCliIPAddr = "Internal"
+        prvAppId = "LocalEngine"
+        prvLogType = whatLogType.Trim
+        prvLogMsg = whatLogMsg.Trim
+    End Sub
+    ''' <summary>
+    ''' "hh" is a 12-hour clock with no AM/PM marker, so 14:05:09 prints as 02:05:09.
+    ''' </summary>
+    Public Function GetOutputForTrace() As String
+        Dim v As String
+        v = "From: " & prvCliIPAddr & "; " & _
+            "Event date: " & prvLogDateTime.ToString("dd/MM/yyyy hh:mm:ss") & "; " & _
+            "Received date: " & prvRecDateTime.ToString("dd/MM/yyyy hh:mm:ss") & "; " & _
+            "App Id: " & prvAppId & "; " & _
+            "Log Type: " & prvLogType & "; " & _
+            "Message: " & prvLogMsg
+        Return v
+    End Function
+End Class
