@@ -376,8 +376,10 @@ Public Class TCPIPClient
     End Sub
 
     ''' <summary>
-    ''' Splits the response into fragments and writes them in order. Only the first fragment carries
-    ''' the START_RESPONSE_INIT header with the id.
+    ''' Splits the response into fragments and writes them in order. The first fragment carries the
+    ''' START_RESPONSE_INIT header with the id, each later one START_RESPONSE_FRAG with the id and its
+    ''' SEQ_ID (counted from 2). Every fragment but the last ends with END_RESPONSE_FRAG, the last
+    ''' with END_RESPONSE.
     ''' </summary>
     Private Sub FunctionIsProcessedHandler(ByVal sender As FunctionCall)
         ' This is the point we send the response, once we have the info 
@@ -394,8 +396,8 @@ Public Class TCPIPClient
             fragMsg(0) = msgToSend & fragMsg(0)
             If totalFunc > 1 Then
                 fragMsg(0) = fragMsg(0) & "<END_RESPONSE_FRAG>"
-                For i As Integer = 1 To totalFunc - 2
-                    fragMsg(i) = fragMsg(i) & (i + 1).ToString & "</SEQ_ID>"
+                For i As Integer = 1 To totalFunc - 1
+                    fragMsg(i) = msgToExtendFrag & (i + 1).ToString & "</SEQ_ID>" & fragMsg(i) & If(i < totalFunc - 1, "<END_RESPONSE_FRAG>", "<END_RESPONSE>")
                 Next
             Else
                 ' A response that fits in one fragment is closed with END_RESPONSE.

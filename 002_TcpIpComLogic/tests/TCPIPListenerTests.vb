@@ -1,0 +1,91 @@
+Imports System.Threading
+Imports TcpIpComLogic
+Imports Xunit
+
+''' <summary>
+''' The protocol through a real listener on 127.0.0.1, as a client of the program talks to it.
+''' </summary>
+<Collection("FunctionsProcessor")>
+Public Class TCPIPListenerTests
+    Implements IDisposable
+    Private prvPort As Integer = ProtocolClient.FreePort()
+    Private prvListener As New TCPIPListener("127.0.0.1", prvPort)
+    Private prvClient As ProtocolClient
+
+    Public Sub New()
+        prvListener.StartListener()
+        prvClient = New ProtocolClient(prvPort)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        prvClient.Dispose()
+        prvListener.StopListener()
+    End Sub
+
+    <Fact>
+    Public Sub FunctionIdRequestGivesANewIdToEveryClient()
+        Dim first As Integer = prvClient.NewFunctionId()
+        Using other As New ProtocolClient(prvPort)
+            Assert.True(other.NewFunctionId() > first)
+        End Using
+        Assert.True(first >= 1)
+    End Sub
+
+    <Fact>
+    Public Sub AClientsCloseIsReported()
+        Dim closed As New ManualResetEventSlim
+        AddHandler prvListener.TCPClientClosed, Sub(sender, client) closed.Set()
+        Using other As New ProtocolClient(prvPort)
+            other.NewFunctionId()
+            prvClient.NewFunctionId()
+            Assert.Equal(2, prvListener.GetTotalClients)
+        End Using
+        Assert.True(closed.Wait(5000))
+        Assert.Equal(1, prvListener.GetTotalClients)
+    End Sub
+
+    <Fact>
+    Public Sub FragmentsAreJoinedInSequenceOrder()
+        Dim id As Integer = prvClient.NewFunctionId()
+        ' The last part comes first; the function name is cut across the two parts.
+        prvClient.Send("<START_FRAG><ID>" & id & "</ID><SEQ_ID>2</SEQ_ID>HO</FUNCTION_NAME><END_FUNC>")
+        Thread.Sleep(300)
+        Assert.Equal("<CALL_OK>" & id & "</CALL_OK>", prvClient.Request("<START_FUNC><ID>" & id & "</ID><FUNCTION_NAME>EC<END_FRAG>", "</CALL_OK>"))
+    End Sub
+
+    <Fact>
+    Public Sub BadPacketsAreAnsweredWithErrors()
+        Assert.Equal("<ERROR>Invalid Packet</ERROR>", prvClient.Request("<FUNCTION_NAME>X</FUNCTION_NAME><END_FUNC>", "</ERROR>"))
+        Assert.Equal("<ERROR>Invalid function id</ERROR>", prvClient.Request("<START_FUNC><ID>" & Integer.MaxValue & "</ID><FUNCTION_NAME>X</FUNCTION_NAME><END_FUNC>", "</ERROR>"))
+    End Sub
+
+    <Fact>
+    Public Sub TheSameSequenceTwiceIsAnError()
+        Dim id As Integer = prvClient.NewFunctionId()
+        Dim part As String = "<START_FUNC><ID>" & id & "</ID><FUNCTION_NAME>X</FUNCTION_NAME><END_FRAG>"
+        prvClient.Send(part)
+        Thread.Sleep(300)
+        Assert.Matches("^<ERROR>Sequence 1 .+</ERROR>$", prvClient.Request(part, "</ERROR>"))
+    End Sub
+
+    <Fact>
+    Public Sub ACallWithoutFunctionNameIsCallErr()
+        Dim id As Integer = prvClient.NewFunctionId()
+        Assert.Equal("<CALL_ERR>" & id & "</CALL_ERR>", prvClient.Request("<START_FUNC><ID>" & id & "</ID><PARAMETER><PARAM_NAME>A</PARAM_NAME><PARAM_VALUE>1</PARAM_VALUE></PARAMETER><END_FUNC>", "</CALL_ERR>"))
+        ' The call in error is gone: a later part for it names an unknown id.
+        Assert.Equal("<ERROR>Invalid function id</ERROR>", prvClient.Request("<START_FRAG><ID>" & id & "</ID><SEQ_ID>2</SEQ_ID>X<END_FUNC>", "</ERROR>"))
+    End Sub
+
+    <Fact>
+    Public Sub StopListenerClosesTheClients()
+        Dim closed As Integer = 0
+        AddHandler prvListener.ListenerClosed, Sub(sender) closed += 1
+        prvClient.NewFunctionId()
+        Assert.Equal(1, prvListener.GetTotalClients)
+        prvListener.StopListener()
+        Assert.Equal(0, prvListener.GetTotalClients)
+        Assert.ThrowsAny(Of IO.IOException)(Function() prvClient.ReadUntil("never"))
+        Assert.Equal(1, closed)
+        prvListener.StartListener()
+    End Sub
+End Class
