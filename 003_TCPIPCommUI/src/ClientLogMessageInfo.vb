@@ -49,6 +49,20 @@ Public Class ClientLogMessageInfo
         prvLogMsg = whatLogMsg.Trim
     End Sub
     ''' <summary>
+    ''' An entry that a client sent: LOG_DATE is yyyyMMdd and LOG_TIME HHmmss, the layout the engine
+    ''' writes dates in. A date or time that cannot be read throws INVALID_LOG_DATE_TIME.
+    ''' </summary>
+    Public Sub New(whatLogDate As String, whatLogTime As String, whatCliIPAddr As String, whatAppId As String, whatLogType As String, whatLogMsg As String)
+        If Not DateTime.TryParseExact(whatLogDate.Trim & whatLogTime.Trim, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, prvLogDateTime) Then
+            Throw New Exception("INVALID_LOG_DATE_TIME")
+        End If
+        prvRecDateTime = Now
+        prvCliIPAddr = whatCliIPAddr
+        prvAppId = whatAppId
+        prvLogType = whatLogType.Trim
+        prvLogMsg = whatLogMsg.Trim
+    End Sub
+    ''' <summary>
     ''' "hh" is a 12-hour clock with no AM/PM marker, so 14:05:09 prints as 02:05:09.
     ''' </summary>
     Public Function GetOutputForTrace() As String

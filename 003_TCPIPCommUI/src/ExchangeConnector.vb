@@ -384,7 +384,21 @@ Public Class ExchangeConnector
       bAppointment = Appointment.Bind(prvService, iid, bp)
     Else
       calFolder = GetCalendarFolderByNameNoCreate(whatCalendarName)
-      Return (Nothing)
+      If calFolder Is Nothing Then Return (Nothing)
+      GALTAFENIdPropDef = GetGALTAFENIdPropDef()
+      sfc = New SearchFilter.SearchFilterCollection(LogicalOperator.And)
+      sfIDExists = New SearchFilter.Exists(GALTAFENIdPropDef)
+      sfc.Add(sfIDExists)
+      sfIDEqualsTo = New SearchFilter.IsEqualTo(GALTAFENIdPropDef, whatGALTAFENId)
+      sfc.Add(sfIDEqualsTo)
+      view = New ItemView(1)
+      view.Traversal = ItemTraversal.Shallow
+      view.PropertySet = bp
+      results = prvService.FindItems(calFolder.Id, sfc, view)
+      If results.Items.Count > 0 Then
+        result = results.Items(0)
+        bAppointment = result
+      End If
     End If
     Return (bAppointment)
   End Function
@@ -810,6 +824,165 @@ Public Class ExchangeConnector
       c.Update(ConflictResolutionMode.AlwaysOverwrite)
     End If
 
+  End Sub
+
+  ''' <summary>
+  ''' Creates an appointment in the calendar named whatCalendarName, which is made under the default
+  ''' Calendar when missing; no name means the default Calendar. The attendees are separated by ";".
+  ''' The enum fields take their integer codes, and the reminder is set only when hasReminder. No
+  ''' invitations are sent. The new appointment's Exchange UniqueId is returned.
+  ''' </summary>
+  Public Function AddAppointment(whatPC_CADDIE_Id As String,
+                                 whatStart As DateTime,
+                                 whatEnd As DateTime,
+                                 whatCalendarName As String,
+                                 whatCategory As String,
+                                 whatSubject As String,
+                                 whatBody As String,
+                                 whatLocation As String,
+                                 whatAttendees As String,
+                                 whatFreeBusy As Integer,
+                                 whatImportance As Integer,
+                                 whatSensitivity As Integer,
+                                 hasReminder As Boolean,
+                                 whatReminderMinutes As Integer) As String
+    Dim app As New Appointment(prvService)
+    Dim calFolder As Folder
+
+    If whatCalendarName.Length = 0 Then
+      calFolder = Folder.Bind(prvService, WellKnownFolderName.Calendar)
+    Else
+      calFolder = GetCalendarFolderByName(whatCalendarName)
+    End If
+    app.Start = whatStart
+    app.[End] = whatEnd
+    app.Subject = whatSubject
+    app.Body = New MessageBody(BodyType.Text, whatBody)
+    app.Location = whatLocation
+    If whatCategory.Length > 0 Then
+      app.Categories.Add(whatCategory)
+    End If
+    SetRequiredAttendees(app, whatAttendees)
+    app.LegacyFreeBusyStatus = CType(whatFreeBusy, LegacyFreeBusyStatus)
+    app.Importance = CType(whatImportance, Importance)
+    app.Sensitivity = CType(whatSensitivity, Sensitivity)
+    If hasReminder Then
+      app.IsReminderSet = True
+      app.ReminderMinutesBeforeStart = whatReminderMinutes
+    End If
+    If whatPC_CADDIE_Id.Length > 0 Then
+      app.SetExtendedProperty(GetGALTAFENIdPropDef(), whatPC_CADDIE_Id)
+    End If
+    app.Save(calFolder.Id, SendInvitationsMode.SendToNone)
+    Return (app.Id.UniqueId)
+  End Function
+
+  ''' <summary>
+  ''' Each has* flag decides whether its paired value is written, as in SaveContact. The
+  ''' appointment is found by whatId or whatPC_CADDIE_ID_In as GetAppointment(id, pccId) finds it.
+  ''' The start date and the start time (minutes after midnight) each replace their own part of the
+  ''' start; the duration is kept unless a new one is given. No updates are sent.
+  ''' </summary>
+  Public Sub SaveAppointment(whatId As String,
+                             whatPC_CADDIE_ID_In As String,
+                             hasPC_CADDIE_ID As Boolean,
+                             whatPC_CADDIE_ID As String,
+                             hasStartDate As Boolean,
+                             whatStartDate As Nullable(Of DateTime),
+                             hasStartTime As Boolean,
+                             whatStartMinutes As Nullable(Of Integer),
+                             hasDuration As Boolean,
+                             whatDurationMinutes As Nullable(Of Integer),
+                             hasSubject As Boolean,
+                             whatSubject As String,
+                             hasBody As Boolean,
+                             whatBody As String,
+                             hasLocation As Boolean,
+                             whatLocation As String,
+                             hasAttendees As Boolean,
+                             whatAttendees As String,
+                             hasFreeBusy As Boolean,
+                             whatFreeBusy As Integer,
+                             hasImportance As Boolean,
+                             whatImportance As Integer,
+                             hasSensitivity As Boolean,
+                             whatSensitivity As Integer,
+                             hasReminder As Boolean,
+                             whatReminderMinutes As Integer)
+    Dim app As Appointment = GetAppointment(whatId, whatPC_CADDIE_ID_In)
+    Dim start As DateTime
+    Dim duration As TimeSpan
+
+    If app Is Nothing Then
+      Throw New Exception("APPOINTMENT_NOT_FOUND")
+    End If
+    start = app.Start
+    duration = app.Duration
+    If hasStartDate Then
+      start = whatStartDate.Value.Date + start.TimeOfDay
+    End If
+    If hasStartTime Then
+      start = start.Date.AddMinutes(whatStartMinutes.Value)
+    End If
+    If hasDuration Then
+      duration = TimeSpan.FromMinutes(whatDurationMinutes.Value)
+    End If
+    app.Start = start
+    app.[End] = start + duration
+    If hasSubject Then
+      app.Subject = whatSubject
+    End If
+    If hasBody Then
+      app.Body = New MessageBody(BodyType.Text, whatBody)
+    End If
+    If hasLocation Then
+      app.Location = whatLocation
+    End If
+    If hasAttendees Then
+      app.RequiredAttendees.Clear()
+      SetRequiredAttendees(app, whatAttendees)
+    End If
+    If hasFreeBusy Then
+      app.LegacyFreeBusyStatus = CType(whatFreeBusy, LegacyFreeBusyStatus)
+    End If
+    If hasImportance Then
+      app.Importance = CType(whatImportance, Importance)
+    End If
+    If hasSensitivity Then
+      app.Sensitivity = CType(whatSensitivity, Sensitivity)
+    End If
+    If hasReminder Then
+      app.IsReminderSet = True
+      app.ReminderMinutesBeforeStart = whatReminderMinutes
+    End If
+    If hasPC_CADDIE_ID Then
+      app.SetExtendedProperty(GetGALTAFENIdPropDef(), whatPC_CADDIE_ID)
+    End If
+    app.Update(ConflictResolutionMode.AlwaysOverwrite, SendInvitationsOrCancellationsMode.SendToNone)
+
+  End Sub
+
+  ''' <summary>
+  ''' Returns False and writes nothing when the appointment already has these times.
+  ''' </summary>
+  Public Function OverwriteApointmentDateTime(whatId As String, whatStart As DateTime, whatEnd As DateTime) As Boolean
+    Dim app As Appointment = Appointment.Bind(prvService, New ItemId(whatId), New PropertySet(BasePropertySet.FirstClassProperties))
+
+    If app.Start = whatStart AndAlso app.[End] = whatEnd Then
+      Return (False)
+    End If
+    app.Start = whatStart
+    app.[End] = whatEnd
+    app.Update(ConflictResolutionMode.AlwaysOverwrite, SendInvitationsOrCancellationsMode.SendToNone)
+    Return (True)
+  End Function
+
+  Private Sub SetRequiredAttendees(whatAppointment As Appointment, whatAttendees As String)
+    For Each attendee As String In whatAttendees.Split(";"c)
+      If attendee.Trim.Length > 0 Then
+        whatAppointment.RequiredAttendees.Add(attendee.Trim)
+      End If
+    Next
   End Sub
 
   ''' <summary>

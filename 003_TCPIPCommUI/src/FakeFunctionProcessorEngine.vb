@@ -13,7 +13,7 @@ Public Class FakeFunctionProcessorEngine
             prmStr &= " Name: " & it.GetName & " Value: " & it.GetValue
         Next
 
-        response = New FunctionProcessResponse(FunctionProcessResultType.Success, prmStr)
+        response = New FunctionProcessResponse(FunctionProcessResultType.Result_Ok, prmStr)
 
         Return response
 
