@@ -60,17 +60,31 @@ Public Class ProtocolClient
     End Function
 
     ''' <summary>
-    ''' Sends a call in one packet with its parameters as name and value pairs, waits for CALL_OK
-    ''' and returns the reply's body, its fragments put together.
+    ''' Sends a call with its parameters as name and value pairs, in fragments of 8000 characters
+    ''' when it is longer, waits for CALL_OK and returns the reply's body, its fragments put together.
     ''' </summary>
     Public Function CallFunction(ByVal whatName As String, ParamArray nameValuePairs() As String) As String
         Dim id As Integer = NewFunctionId()
-        Dim msg As New StringBuilder(StartFunctionMsgHeader & Function_Id & id & End_Function_Id & FunctionNameStart & whatName & FunctionNameEnd)
+        Dim body As New StringBuilder(FunctionNameStart & whatName & FunctionNameEnd)
+        Dim part As String
         For i As Integer = 0 To nameValuePairs.Length - 1 Step 2
-            msg.Append(FunctionParamStart & FunctionParamNameStart & nameValuePairs(i) & FunctionParamNameEnd &
-                       FunctionParamValueStart & nameValuePairs(i + 1) & FunctionParamValueEnd & FunctionParamEnd)
+            body.Append(FunctionParamStart & FunctionParamNameStart & nameValuePairs(i) & FunctionParamNameEnd &
+                        FunctionParamValueStart & nameValuePairs(i + 1) & FunctionParamValueEnd & FunctionParamEnd)
         Next
-        Assert.Equal(FunctionCallOkStart & id & FunctionCallOkEnd, Request(msg.ToString & EndFunctionMsgHeader, FunctionCallOkEnd))
+        For seq As Integer = 1 To (body.Length + 7999) \ 8000
+            part = body.ToString((seq - 1) * 8000, Math.Min(8000, body.Length - (seq - 1) * 8000))
+            If seq = 1 Then
+                part = StartFunctionMsgHeader & Function_Id & id & End_Function_Id & part
+            Else
+                Threading.Thread.Sleep(200)
+                part = StartFragmentMsgHeader & Function_Id & id & End_Function_Id & Sequence_Id & seq & End_Sequence_Id & part
+            End If
+            If seq * 8000 < body.Length Then
+                Send(part & EndFragmentMsgHeader)
+            Else
+                Assert.Equal(FunctionCallOkStart & id & FunctionCallOkEnd, Request(part & EndFunctionMsgHeader, FunctionCallOkEnd))
+            End If
+        Next
         Return ReadResponse(id)
     End Function
 
@@ -98,5 +112,25 @@ Public Class ProtocolClient
 
     Public Sub Dispose() Implements IDisposable.Dispose
         prvClient.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' A test with a listener on a free port of 127.0.0.1 and one client connected to it.
+''' </summary>
+Public MustInherit Class ListenerTest
+    Implements IDisposable
+    Protected prvPort As Integer = ProtocolClient.FreePort()
+    Protected prvListener As New TCPIPListener("127.0.0.1", prvPort)
+    Protected prvClient As ProtocolClient
+
+    Protected Sub New()
+        prvListener.StartListener()
+        prvClient = New ProtocolClient(prvPort)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        prvClient.Dispose()
+        If prvListener.IsStarted Then prvListener.StopListener()
     End Sub
 End Class

@@ -7,20 +7,7 @@ Imports Xunit
 ''' </summary>
 <Collection("FunctionsProcessor")>
 Public Class TCPIPListenerTests
-    Implements IDisposable
-    Private prvPort As Integer = ProtocolClient.FreePort()
-    Private prvListener As New TCPIPListener("127.0.0.1", prvPort)
-    Private prvClient As ProtocolClient
-
-    Public Sub New()
-        prvListener.StartListener()
-        prvClient = New ProtocolClient(prvPort)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        prvClient.Dispose()
-        prvListener.StopListener()
-    End Sub
+    Inherits ListenerTest
 
     <Fact>
     Public Sub FunctionIdRequestGivesANewIdToEveryClient()
@@ -86,6 +73,5 @@ Public Class TCPIPListenerTests
         Assert.Equal(0, prvListener.GetTotalClients)
         Assert.ThrowsAny(Of IO.IOException)(Function() prvClient.ReadUntil("never"))
         Assert.Equal(1, closed)
-        prvListener.StartListener()
     End Sub
 End Class

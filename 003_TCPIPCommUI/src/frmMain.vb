@@ -59,7 +59,13 @@ Public Class frmMain
             Return
         End If
 
-        byteRead = prvCli1.GetStream().EndRead(result)
+        ' Client1 Stop closes the client while this read is pending; the read then ends in an
+        ' exception, which must not escape this socket thread.
+        Try
+            byteRead = prvCli1.GetStream().EndRead(result)
+        Catch ex As Exception
+            Return
+        End Try
 
         If byteRead = 0 Then
             Return
