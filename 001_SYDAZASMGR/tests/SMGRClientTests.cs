@@ -68,6 +68,9 @@ namespace SYDAZA.SMGR.Tests
         Assert.Equal(SMGRCommand.STOP, SMGRClient.Check());
         Assert.False(File.Exists(FileOf(services, "c")));
 
+        File.WriteAllText(FileOf(services, "c"), "DEBUG\n");
+        Assert.Equal(SMGRCommand.DEBUG, SMGRClient.Check());
+
         File.WriteAllText(FileOf(services, "c"), "RESTART\n");
         Assert.Equal(SMGRCommand.NONE, SMGRClient.Check());
         Assert.False(File.Exists(FileOf(services, "c")));
