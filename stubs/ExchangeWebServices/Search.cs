@@ -262,37 +262,39 @@ namespace Microsoft.Exchange.WebServices.Data
       }
     }
 
-    public sealed class IsEqualTo : SearchFilter
+    // A property's value compared with a given value; accepts says which outcomes of the comparison
+    // match.
+    public abstract class ValueComparisonFilter : SearchFilter
     {
       private readonly PropertyDefinitionBase property;
       private readonly object value;
+      private readonly Func<int, bool> accepts;
 
-      public IsEqualTo(PropertyDefinitionBase propertyDefinition, object value)
+      internal ValueComparisonFilter(PropertyDefinitionBase propertyDefinition, object value, Func<int, bool> accepts)
       {
         property = propertyDefinition;
         this.value = value;
+        this.accepts = accepts;
       }
 
       internal override bool Matches(object owner)
       {
-        return Compare(property.ValueOf(owner), value) == 0;
+        int? comparison = Compare(property.ValueOf(owner), value);
+        return comparison.HasValue && accepts(comparison.Value);
       }
     }
 
-    public sealed class IsGreaterThan : SearchFilter
+    public sealed class IsEqualTo : ValueComparisonFilter
     {
-      private readonly PropertyDefinitionBase property;
-      private readonly object value;
-
-      public IsGreaterThan(PropertyDefinitionBase propertyDefinition, object value)
+      public IsEqualTo(PropertyDefinitionBase propertyDefinition, object value) : base(propertyDefinition, value, comparison => comparison == 0)
       {
-        property = propertyDefinition;
-        this.value = value;
       }
+    }
 
-      internal override bool Matches(object owner)
+    public sealed class IsGreaterThan : ValueComparisonFilter
+    {
+      public IsGreaterThan(PropertyDefinitionBase propertyDefinition, object value) : base(propertyDefinition, value, comparison => comparison > 0)
       {
-        return Compare(property.ValueOf(owner), value) > 0;
       }
     }
 
