@@ -11,7 +11,8 @@ status=0 passed=0 failed=0
 for tests in 001_SYDAZASMGR/tests/bin/Debug/net48/SYDAZASMGR.Tests.dll \
              002_TcpIpComLogic/tests/bin/Debug/net48/TcpIpComLogic.Tests.dll \
              003_TCPIPCommUI/tests/bin/Debug/net48/TCPIPCommUI.Tests.dll; do
-  out=$(xvfb-run -a mono "$runner" "$tests" -noappdomain 2>&1) || status=1
+  # A window that deadlocks never returns: the timeout makes it a failure.
+  out=$(timeout 300 xvfb-run -a mono "$runner" "$tests" -noappdomain 2>&1) || status=1
   echo "$out"
   read -r total errors bad skipped < <(echo "$out" | sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' | tail -1)
   [ -n "${total:-}" ] || { echo "no summary from $tests"; status=1; failed=$((failed + 1)); continue; }

@@ -287,6 +287,7 @@ Public Class TCPIPClient
         ' complete data function
 
         '  start reading
+        Err = Nothing
         Try
             prvClient.GetStream.BeginRead(prvBuffer, 0, prvBufferSize, AddressOf ReadStreamData, Nothing)
         Catch ex As Exception
@@ -416,12 +417,16 @@ Public Class TCPIPClient
 
                 ' Send the message
                 Dim sData As Byte() = System.Text.Encoding.UTF8.GetBytes(fragMsg(i))
-                SyncLock prvClient.GetStream
-                    prvClient.GetStream.Write(sData, 0, sData.Length)
-                End SyncLock
-                ' Each fragment costs at least 10 ms, so a three-fragment response adds about 30
-                ' ms. DoEvents lets pending Windows messages run between writes.
-                Windows.Forms.Application.DoEvents()
+                Try
+                    SyncLock prvClient.GetStream
+                        prvClient.GetStream.Write(sData, 0, sData.Length)
+                    End SyncLock
+                Catch ex As Exception
+                    ' the client has gone while its reply was being written
+                    sendSuccess = False
+                    Exit For
+                End Try
+                ' Each fragment costs at least 10 ms, so a three-fragment response adds about 30 ms.
                 System.Threading.Thread.Sleep(10)
             Next
         End If

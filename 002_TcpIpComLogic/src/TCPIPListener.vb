@@ -174,7 +174,9 @@ Public Class TCPIPListener
         AddHandler ti.FunctionIsProcessed, AddressOf FunctionIsProcessedHandler
         AddHandler ti.FunctionResponseSent, AddressOf FunctionResponseSentHandler
 
-        prvClients.Add(ti)
+        SyncLock prvClients
+            prvClients.Add(ti)
+        End SyncLock
 
         '--------------------------------------------------------------------------------------------------
         Dim tiThread As New Threading.Thread(AddressOf ti.Process)
@@ -185,7 +187,11 @@ Public Class TCPIPListener
         RaiseEvent TCPClientConnected(Me, ti)
 
         '--------------------------------------------------------------------------------------------------
-        listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), prvListener)
+        Try
+            listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), prvListener)
+        Catch ex As Exception
+            ' StopListener ran while this client was being taken in
+        End Try
     End Sub
 
     '--------------------------------------------------------------------------------------------------

@@ -53,7 +53,35 @@ Public Class TCPIPListenerTests
         prvClient.Send(part)
         Thread.Sleep(300)
         Assert.Matches("^<ERROR>Sequence 1 .+</ERROR>$", prvClient.Request(part, "</ERROR>"))
+        ' The connection stays open: the call's last part completes it and its reply comes.
+        FunctionsProcessor.GetInstance.ProcessorEngine = New NameEngine
+        Assert.Equal("<CALL_OK>" & id & "</CALL_OK>", prvClient.Request("<START_FRAG><ID>" & id & "</ID><SEQ_ID>2</SEQ_ID><PARAMETER></PARAMETER><END_FUNC>", "</CALL_OK>"))
+        Assert.Equal("X", prvClient.ReadResponse(id))
     End Sub
+
+    <Fact>
+    Public Sub AClientThatClosesDuringItsReplyLeavesTheServerRunning()
+        FunctionsProcessor.GetInstance.ProcessorEngine = New NameEngine
+        For i As Integer = 1 To 100
+            Using leaving As New ProtocolClient(prvPort)
+                Dim id As Integer = leaving.NewFunctionId()
+                ' A reply of two fragments, the second written after the client has gone.
+                leaving.Request("<START_FUNC><ID>" & id & "</ID><FUNCTION_NAME>X</FUNCTION_NAME><PARAMETER><PARAM_NAME>A</PARAM_NAME><PARAM_VALUE>" & New String("a"c, 9700) & "</PARAM_VALUE></PARAMETER><END_FUNC>", "</CALL_OK>")
+            End Using
+        Next
+        Thread.Sleep(500)
+        Assert.Equal("Yb", prvClient.CallFunction("Y", "B", "b"))
+    End Sub
+
+    ''' <summary>
+    ''' Answers every call with its function name and the values of its parameters.
+    ''' </summary>
+    Private Class NameEngine
+        Implements IFunctionProcessorEngine
+        Public Function ProcessFunction(ByVal clientIPAddress As String, ByVal functionName As String, ByVal params() As FunctionParameter) As FunctionProcessResponse Implements IFunctionProcessorEngine.ProcessFunction
+            Return New FunctionProcessResponse(FunctionProcessResultType.Result_Ok, functionName & String.Concat(params.Select(Function(p) p.GetValue)))
+        End Function
+    End Class
 
     <Fact>
     Public Sub ACallWithoutFunctionNameIsCallErr()

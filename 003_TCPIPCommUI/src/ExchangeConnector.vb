@@ -802,6 +802,7 @@ Public Class ExchangeConnector
       c.BusinessHomePage = whatBusinessWeb
     End If
     If hasPC_CADDIE_ID Then
+      modified = True
       bg = False
       pccIdPropDef = GetGALTAFENIdPropDef()
       ' Any extended property in the same property set matches, whatever its name. The first match
@@ -818,8 +819,7 @@ Public Class ExchangeConnector
         c.SetExtendedProperty(pccIdPropDef, whatPC_CADDIE_ID)
       End If
     End If
-    ' The contact is written only when a field flag was set. The PC_CADDIE_ID block above does not
-    ' set modified, so changing only the ID sends no Update.
+    ' The contact is written only when a field flag was set.
     If modified Then
       c.Update(ConflictResolutionMode.AlwaysOverwrite)
     End If

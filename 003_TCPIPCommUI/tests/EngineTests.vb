@@ -105,6 +105,11 @@ Public Class EngineTests
         Assert.Equal({"P2"}, Values(reply, "CONTACT"))
         Assert.Empty(Values(Send("CHANGEDCONTACTIDS", "SYNC_STATE", Value(reply, "SYNC_STATE")), "CONTACT"))
         Assert.Equal("<ERROR>CONTACT_NOT_FOUND</ERROR>", Send("SAVECONTACT", "PC_CADDIE_ID_IN", "P9", "SURNAME", "Siem"))
+
+        ' A contact made without an id gets its PC_CADDIE_ID alone.
+        Dim eve As String = Value(Send("ADDCONTACT", "GIVEN_NAME", "Eve"), "ContactId")
+        Assert.Equal("TRUE", Value(Send("SAVECONTACT", "CONTACTID", eve, "PC_CADDIE_ID", "P300"), "SAVED"))
+        Assert.Equal("P300", Value(Send("GETCONTACT", "CONTACTID", eve), "PC_CADDIE_ID"))
     End Sub
 
     <Fact>

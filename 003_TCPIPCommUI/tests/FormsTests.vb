@@ -12,12 +12,13 @@ Public Class FormsTests
     ' SMGRClient takes its file names from the folder of the entry assembly.
     Private Shared ReadOnly SmgrId As String = New FileInfo(Reflection.Assembly.GetEntryAssembly().Location).Directory.Name.ToLower()
 
-    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
-        Dim until As DateTime = Now.AddSeconds(15)
+    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 15)
+        Dim until As DateTime = Now.AddSeconds(seconds)
         Do Until condition()
             If Now > until Then Throw New TimeoutException()
+            ' Pumped as often as a running program's message loop, so its events meet the server's threads.
             Application.DoEvents()
-            Threading.Thread.Sleep(20)
+            Threading.Thread.Sleep(1)
         Loop
     End Sub
 
@@ -71,6 +72,30 @@ Public Class FormsTests
             Assert.Contains("Event date: 15/12/2026 09:30:00; Received date: ", frm.txtEvents.Text)
             Assert.Contains("App Id: till7; Log Type: INFO; Message: drawer opened", frm.txtEvents.Text)
             Assert.Contains("Call processed: ", frm.txtEvents.Text)
+        Finally
+            frm.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Four clients at once, each call on its own connection, while the window shows every event.
+    ''' </summary>
+    <Fact>
+    Public Sub ServerWindowAnswersFourClientsAtOnce()
+        Dim port As Integer, services As String = Nothing
+        Dim frm As frmTCPServer = ShowServerWindow(port, services)
+        Try
+            Dim clients As Task() = Enumerable.Range(1, 4).Select(Function(c) Task.Run(
+                Sub()
+                    For i As Integer = 1 To 30
+                        Using client As New ProtocolClient(port)
+                            Assert.Contains("ERR_FUNCTION_NOT_FOUND", client.CallFunction("NOSUCHFUNC"))
+                        End Using
+                    Next
+                End Sub)).ToArray
+            WaitFor(Function() clients.All(Function(t) t.IsCompleted), 60)
+            Task.WaitAll(clients)
+            WaitFor(Function() Text.RegularExpressions.Regex.Matches(frm.txtEvents.Text, "Reply sent: ").Count = 120, 60)
         Finally
             frm.Close()
         End Try
