@@ -104,7 +104,7 @@ Public Class TCPIPClient
         ' Shut down the client
         ' 
         ' Parms: - none   
-        If Not prvClient Is Nothing AndAlso prvClient.Connected = True Then prvClient.Close()
+        If Not prvClient Is Nothing Then prvClient.Close()
 
         ' if already closed the leave
         If prvISClosed = True Then Exit Sub

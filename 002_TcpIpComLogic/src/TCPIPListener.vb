@@ -158,7 +158,20 @@ Public Class TCPIPListener
         Dim listener As TcpListener = DirectCast(ar.AsyncState, TcpListener)
 
         '--------------------------------------------------------------------------------------------------
-        Dim client As TcpClient = listener.EndAcceptTcpClient(ar)
+        Dim client As TcpClient
+        Try
+            client = listener.EndAcceptTcpClient(ar)
+        Catch ex As Exception
+            ' A listener stopped (and maybe started again) since this accept began ends here; on a
+            ' failed accept the running listener waits for the next client.
+            If listener Is prvListener Then
+                Try
+                    listener.BeginAcceptTcpClient(New AsyncCallback(AddressOf DoAcceptTcpClientCallback), prvListener)
+                Catch exStop As Exception
+                End Try
+            End If
+            Exit Sub
+        End Try
 
         If client Is Nothing OrElse client.Connected = False Then Exit Sub
 

@@ -17,7 +17,7 @@ Public Module mdFunctions
         endTagIdx = whatString.IndexOf(endTag, System.StringComparison.CurrentCultureIgnoreCase)
         If endTagIdx < 0 Then
             Return ""
-        ElseIf isLastTag AndAlso endTagIdx + endTag.Length < whatString.Length - 1 Then
+        ElseIf isLastTag AndAlso endTagIdx + endTag.Length < whatString.Length Then
             Return ""
         End If
 
@@ -30,7 +30,7 @@ Public Module mdFunctions
             If startTagIdx > 0 Then
                 NueString = whatString.Substring(0, startTagIdx)
             End If
-            If endTagIdx + endTag.Length < whatString.Length - 1 Then
+            If endTagIdx + endTag.Length < whatString.Length Then
                 NueString += whatString.Substring(endTagIdx + endTag.Length)
             End If
             whatString = NueString.Trim()

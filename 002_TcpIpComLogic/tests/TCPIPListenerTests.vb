@@ -101,5 +101,21 @@ Public Class TCPIPListenerTests
         Assert.Equal(0, prvListener.GetTotalClients)
         Assert.ThrowsAny(Of IO.IOException)(Function() prvClient.ReadUntil("never"))
         Assert.Equal(1, closed)
+
+        ' Stopped and started again while the thread pool is too busy to end the stopped accept at once.
+        Dim busy As New ManualResetEventSlim
+        Dim workers, ports As Integer
+        ThreadPool.GetMinThreads(workers, ports)
+        For i As Integer = 1 To workers
+            ThreadPool.QueueUserWorkItem(Sub(state) busy.Wait())
+        Next
+        prvListener.StartListener()
+        prvListener.StopListener()
+        prvListener.StartListener()
+        busy.Set()
+        Thread.Sleep(500)
+        Using other As New ProtocolClient(prvPort)
+            Assert.True(other.NewFunctionId() > 0)
+        End Using
     End Sub
 End Class
