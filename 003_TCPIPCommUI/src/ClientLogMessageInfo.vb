@@ -63,13 +63,13 @@ Public Class ClientLogMessageInfo
         prvLogMsg = whatLogMsg.Trim
     End Sub
     ''' <summary>
-    ''' "hh" is a 12-hour clock with no AM/PM marker, so 14:05:09 prints as 02:05:09.
+    ''' Both dates print as dd/MM/yyyy HH:mm:ss, on the 24-hour clock.
     ''' </summary>
     Public Function GetOutputForTrace() As String
         Dim v As String
         v = "From: " & prvCliIPAddr & "; " & _
-            "Event date: " & prvLogDateTime.ToString("dd/MM/yyyy hh:mm:ss") & "; " & _
-            "Received date: " & prvRecDateTime.ToString("dd/MM/yyyy hh:mm:ss") & "; " & _
+            "Event date: " & prvLogDateTime.ToString("dd/MM/yyyy HH:mm:ss") & "; " & _
+            "Received date: " & prvRecDateTime.ToString("dd/MM/yyyy HH:mm:ss") & "; " & _
             "App Id: " & prvAppId & "; " & _
             "Log Type: " & prvLogType & "; " & _
             "Message: " & prvLogMsg

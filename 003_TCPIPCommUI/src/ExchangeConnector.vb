@@ -1057,15 +1057,18 @@ Public Class ExchangeConnector
       Throw New Exception("Calendar folder " & whatCalendar & " not found!")
     End If
 
-    ' An empty sync state starts from the beginning of the folder. With 512 as the limit, the
-    ' state returned here covers at most the first 512 item changes.
-    changes = prvService.SyncFolderItems(f.Id,
-                                         PropertySet.IdOnly,
-                                         Nothing,
-                                         512,
-                                         SyncFolderItemsScope.NormalItems,
-                                         "")
-    syncState = changes.SyncState
+    ' An empty sync state starts from the beginning of the folder. Batches of at most 512 item
+    ' changes are read until none is left, so the state returned here covers every item.
+    syncState = ""
+    Do
+      changes = prvService.SyncFolderItems(f.Id,
+                                           PropertySet.IdOnly,
+                                           Nothing,
+                                           512,
+                                           SyncFolderItemsScope.NormalItems,
+                                           syncState)
+      syncState = changes.SyncState
+    Loop While changes.MoreChangesAvailable
     Return (syncState)
 
   End Function
@@ -1125,8 +1128,8 @@ Public Class ExchangeConnector
           For Each ext As ExtendedProperty In currentAppointment.ExtendedProperties
             ' An appointment tagged through AddGaltaFenIdToAppointment keeps its own Exchange id
             ' in ORIGINAL_EXCHANGE_ID. If that stored id differs from the item's current UniqueId,
-            ' the item is taken to be a copy of a tagged appointment. Both tags are then removed
-            ' so the copy is reported as new rather than mistaken for the original.
+            ' the item is taken to be a copy of a tagged appointment. Both tags are then removed from
+            ' it in the mailbox, so the copy is reported as new rather than mistaken for the original.
             If ext.PropertyDefinition.PropertySetId.HasValue AndAlso ext.PropertyDefinition.PropertySetId.Value.CompareTo(origExcIdPropDef.PropertySetId.Value) = 0 Then
               hasOrigExcId = True
               If ext.Value IsNot Nothing Then
@@ -1136,6 +1139,7 @@ Public Class ExchangeConnector
                   ' probably the item has been duplicated. We remove the PC_CADDIE_ID and start over.
                   currentAppointment.RemoveExtendedProperty(pccIdPropDef)
                   currentAppointment.RemoveExtendedProperty(origExcIdPropDef)
+                  currentAppointment.Update(ConflictResolutionMode.AlwaysOverwrite, SendInvitationsOrCancellationsMode.SendToNone)
                   updated = True
                   Exit For
                 End If

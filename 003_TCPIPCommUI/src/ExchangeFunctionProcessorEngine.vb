@@ -112,6 +112,9 @@ Public Class ExchangeFunctionProcessorEngine
 
         Dim sbuilder As New System.Text.StringBuilder()
 
+        If prvConnector Is Nothing Then
+            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+        End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -155,6 +158,9 @@ Public Class ExchangeFunctionProcessorEngine
         Dim categoryName As String
 
 
+        If prvConnector Is Nothing Then
+            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+        End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -296,6 +302,9 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ctr As Integer
         Dim sbuilder As New System.Text.StringBuilder()
 
+        If prvConnector Is Nothing Then
+            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+        End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -381,6 +390,9 @@ Public Class ExchangeFunctionProcessorEngine
         Dim sbuilder As New System.Text.StringBuilder()
         Dim appItem As Item
 
+        If prvConnector Is Nothing Then
+            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+        End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -453,6 +465,9 @@ Public Class ExchangeFunctionProcessorEngine
         Dim startMinutes As Integer
         Dim startDate As DateTime
         Dim endDate As DateTime
+        If prvConnector Is Nothing Then
+            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+        End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
             paramName = whatParams(ctr).GetName.Trim().ToUpper()
@@ -487,15 +502,14 @@ Public Class ExchangeFunctionProcessorEngine
                 ' an hour of 24 or more.
                 startHour = CInt(appointTimeStr) \ 60
                 startMinutes = CInt(appointTimeStr) Mod 60
-                ' An impossible month, day or hour makes this constructor throw. That happens
-                ' before the Try below, so the exception leaves this method rather than
-                ' turning into a -1 response.
-                startDate = New DateTime(startYear, startMonth, startDay, startHour, startMinutes, 0)
-                durationInMinutes = CInt(appointDurationStr)
-                ' The end is the start plus DURATION minutes, so a duration of 90 from 09:30
-                ' ends at 11:00.
-                endDate = startDate.AddMinutes(durationInMinutes)
                 Try
+                    ' An impossible month, day or hour makes this constructor throw, which gives
+                    ' a -1 response with its message.
+                    startDate = New DateTime(startYear, startMonth, startDay, startHour, startMinutes, 0)
+                    durationInMinutes = CInt(appointDurationStr)
+                    ' The end is the start plus DURATION minutes, so a duration of 90 from 09:30
+                    ' ends at 11:00.
+                    endDate = startDate.AddMinutes(durationInMinutes)
                     result = prvConnector.OverwriteApointmentDateTime(appointIdStr, startDate, endDate)
                 Catch ex As Exception
                     error1 = ex

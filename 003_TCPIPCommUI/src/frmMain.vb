@@ -35,6 +35,7 @@ Public Class frmMain
         Dim ex As Exception
 
         If prvCli1 Is Nothing OrElse Not prvCli1.Connected Then
+            If prvCli1 IsNot Nothing Then prvCli1.Close()
             prvCli1 = New TcpClient
         End If
 
@@ -63,6 +64,8 @@ Public Class frmMain
         ' exception, which must not escape this socket thread.
         Try
             byteRead = prvCli1.GetStream().EndRead(result)
+            ' The server has closed the connection: so does client 1, and Client1 Start connects anew.
+            If byteRead = 0 Then prvCli1.Close()
         Catch ex As Exception
             Return
         End Try
@@ -74,9 +77,14 @@ Public Class frmMain
         msg = Encoding.UTF8.GetString(prvBufferC1, 0, byteRead)
         ReDim prvBufferC1(0 To prvBufferSize - 1)
 
-        prvCli1.GetStream().BeginRead(prvBufferC1, 0, prvBufferC1.Length, AddressOf Me.ReadClient1Buffer, Nothing)
         prvCliRespMsg = msg
         Me.Invoke(New MethodInvoker(AddressOf WriteCli1Response))
+        ' The next read starts once this message is shown, so no later one can take its place.
+        Try
+            prvCli1.GetStream().BeginRead(prvBufferC1, 0, prvBufferC1.Length, AddressOf Me.ReadClient1Buffer, Nothing)
+        Catch ex As Exception
+            ' Client1 Stop ran meanwhile
+        End Try
         Return
 
     End Sub

@@ -193,6 +193,10 @@ Public Class EngineTests
     <Fact>
     Public Sub NewAppointmentsFromCalendarReportsTheUsersNewAppointments()
         AddAppointment("A7")
+        ' More items than one batch of changes (512): the state still covers every one.
+        For i As Integer = 1 To 512
+            AddUsersAppointment(New DateTime(2030, 4, 1).AddHours(i))
+        Next
         Dim state As String = Value(Send("SYNCSTATEFORCALENDAR", "CALENDAR", "Club"), "SYNC_STATE")
         AddAppointment("A8")
         Dim users As String = AddUsersAppointment(New DateTime(2030, 3, 2, 8, 0, 0))
@@ -231,7 +235,7 @@ Public Class EngineTests
                 If arrived IsNot Nothing Then Exit For
                 Threading.Thread.Sleep(50)
             Next
-            Assert.Equal("From: 127.0.0.1; Event date: 14/12/2026 11:59:59; Received date: " & arrived.GetReceivedDateTime.ToString("dd/MM/yyyy hh:mm:ss") &
+            Assert.Equal("From: 127.0.0.1; Event date: 14/12/2026 23:59:59; Received date: " & arrived.GetReceivedDateTime.ToString("dd/MM/yyyy HH:mm:ss") &
                          "; App Id: pos2; Log Type: WARN; Message: paper low", arrived.GetOutputForTrace)
             Assert.Equal("<ERROR>INVALID_LOG_DATE_TIME</ERROR>", Send("LOGMESSAGE", "APP_ID", "pos2", "LOG_DATE", "20261214", "LOG_TIME", "24:00", "LOG_MSG", "paper low"))
         Finally
@@ -255,7 +259,8 @@ Public Class EngineTests
         Assert.Equal("<ERROR>CALENDAR_NAME_NOT_SET</ERROR>", Send("DELETEDAPPOINTMENTIDS", "SYNC_STATE", ""))
 
         Send("DISCONNECTMAILBOX")
-        For Each name As String In {"ADDCONTACT", "SAVEAPPOINTMENT", "CHANGEDCONTACTIDS", "DELETEITEM"}
+        For Each name As String In {"ADDCONTACT", "SAVEAPPOINTMENT", "CHANGEDCONTACTIDS", "DELETEITEM", "GETAPPOINTMENT", "APPOINTMENTSFROMCALENDAR",
+                                    "NEWAPPOINTMENTSFROMCALENDAR", "APPOINTMENTIDMATCH", "OVERWRITEAPPOINTMENTDATE"}
             Assert.Equal("<ERROR>NOT_CONNECTED_TO_MAILBOX</ERROR>", Send(name))
         Next
     End Sub

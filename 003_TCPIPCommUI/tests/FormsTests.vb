@@ -148,6 +148,22 @@ Public Class FormsTests
             frm.btnCli1Send.PerformClick()
             WaitFor(Function() frm.txtCli1Response.Text.Contains(FunctionIdReturnEnd))
             Assert.Matches("^<FUNCTION_ID>\d+</FUNCTION_ID>", frm.txtCli1Response.Text)
+
+            ' Two replies that come while the window is busy are both shown.
+            frm.btnCli1Send.PerformClick()
+            Threading.Thread.Sleep(300)
+            frm.btnCli1Send.PerformClick()
+            Threading.Thread.Sleep(300)
+            WaitFor(Function() Text.RegularExpressions.Regex.Matches(frm.txtCli1Response.Text, "<FUNCTION_ID>\d+</FUNCTION_ID>").Count = 3)
+
+            ' The server closing client 1 closes it too, and Client1 Start connects again.
+            Dim client1 As TcpClient = CType(GetType(frmMain).GetField("prvCli1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm), TcpClient)
+            frm.btnStop.PerformClick()
+            frm.btnStart.PerformClick()
+            WaitFor(Function() Not client1.Connected, 5)
+            frm.btnCli1Start.PerformClick()
+            frm.btnCli1Send.PerformClick()
+            WaitFor(Function() Text.RegularExpressions.Regex.Matches(frm.txtCli1Response.Text, "<FUNCTION_ID>\d+</FUNCTION_ID>").Count = 4)
             frm.btnCli1Stop.PerformClick()
         Finally
             frm.btnStop.PerformClick()

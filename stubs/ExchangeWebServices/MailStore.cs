@@ -200,7 +200,7 @@ namespace Microsoft.Exchange.WebServices.Data
           else if (kind.HasValue && stored != null)
             changes.Add(new ItemChange(kind.Value, stored.CopyItem(service), stored.Id));
         }
-        return new ChangeCollection<ItemChange>(changes, folder + ":" + point);
+        return new ChangeCollection<ItemChange>(changes, folder + ":" + point, point < log.Count);
       }
     }
   }
@@ -296,11 +296,14 @@ namespace Microsoft.Exchange.WebServices.Data
 
   public class ChangeCollection<TChange> : ReadOnlyCollection<TChange>
   {
-    internal ChangeCollection(IList<TChange> changes, string syncState) : base(changes)
+    internal ChangeCollection(IList<TChange> changes, string syncState, bool moreChangesAvailable) : base(changes)
     {
       SyncState = syncState;
+      MoreChangesAvailable = moreChangesAvailable;
     }
 
     public string SyncState { get; private set; }
+    // True when changes are left after SyncState: the next call with it reads them.
+    public bool MoreChangesAvailable { get; private set; }
   }
 }
