@@ -143,7 +143,7 @@ namespace SYDAZA.SMGR
          IntLog("INI filepath: " + cFile);
          fiIniFile = new FileInfo(cFile);
          // Without the INI file the client stays inactive, but lInit is still set, so a later Init
-         // call does not retry.
+         // call does not retry before Stop.
          if (fiIniFile.Exists) {
            IntLog("INI found");
                      
@@ -173,9 +173,10 @@ namespace SYDAZA.SMGR
            
            // move old log file to archive, will be reopend with next write
            IntLog("Move old log to archive");
-           // Archiving runs before the first write so each run starts a fresh .l.txt;
-           // nLogWrittenLines starts at zero to match.
+           // Archiving runs before the first write so each run starts a fresh .l.txt, and its
+           // line count starts at zero.
            LogFileToArchiv();
+           nLogWrittenLines = 0;
            
            // create/write first values
            IntLog("SMGR client active");
@@ -336,9 +337,9 @@ namespace SYDAZA.SMGR
       try {
         // add time and add text to log cache, even if not active
         if (cLogText.Length > 0) {
-          // Caps the cache while inactive or between flushes: past 100 entries everything cached
-          // so far is dropped and replaced by a marker line.
-          if (aLogCache.Count > 100) {
+          // Caps the cache while inactive: past 100 entries everything cached so far is dropped
+          // and replaced by a marker line. While active, the next write takes every cached line.
+          if (!lActive && aLogCache.Count > 100) {
             aLogCache.Clear();
             aLogCache.Add("=== log cache clear ===");
           }
@@ -370,20 +371,23 @@ namespace SYDAZA.SMGR
     // Stop log system
     private void StopPrv()
     {
-      if (!lActive)
+      if (!lInit)
         return;
 
       // Both flags are cleared first, so Stop runs once and a later Init reopens everything.
+      bool lWasActive = lActive;
       lInit = false;
       lActive = false;
       try {
         IntLog("Stop");
-        eState = SMGRClientState.STOPPED;
-        tStateTime = DateTime.Now;
         // The final STOPPED state and pending log lines are written before the internal log is
-        // closed.
-        WriteStatusFile();
-        WriteLogFile();
+        // closed; without the INI file there are none, and only the internal log is closed.
+        if (lWasActive) {
+          eState = SMGRClientState.STOPPED;
+          tStateTime = DateTime.Now;
+          WriteStatusFile();
+          WriteLogFile();
+        }
       }
       catch (Exception E)
       {
@@ -507,7 +511,7 @@ namespace SYDAZA.SMGR
     {
       if (aLogCache.Count > 0) {
         // Rotation is checked before appending, so a file can exceed nLogMaxLines by up to one
-        // cache flush (at most about 102 lines) before it is archived.
+        // cache flush before it is archived.
         if (nLogWrittenLines >= nLogMaxLines) {
           // log archive
           LogFileToArchiv();
