@@ -48,7 +48,7 @@ Public Class FunctionCall
             Return prvIsInError
         End Get
     End Property
-    Public ReadOnly Property GetISProcessed As Boolean
+    Public ReadOnly Property GetIsProcessed As Boolean
         Get
             Return prvIsProcessed
         End Get
@@ -83,7 +83,7 @@ Public Class FunctionCall
                 Throw New Exception("Sequence " & whatPacket.GetSequenceId.ToString & " of function " & prvFunctionId.ToString & " has already been received.")
             End If
             prvParts.Add(whatPacket.GetSequenceId, whatPacket.GetMessage)
-            If whatPacket.IsLastMEssage Then prvLastSeqId = whatPacket.GetSequenceId
+            If whatPacket.IsLastMessage Then prvLastSeqId = whatPacket.GetSequenceId
 
             ' The keys are sorted and unique, so when key number prvLastSeqId is prvLastSeqId itself,
             ' every sequence from 1 to the last one is in.

@@ -39,7 +39,7 @@ Public Class FunctionsProcessor
         If whatFunction.GetIsCallInError Then
             Throw New Exception("Failed to process function!" & vbCrLf & "Reason: Function call is invalid.")
         End If
-        If whatFunction.GetISProcessed Then
+        If whatFunction.GetIsProcessed Then
             Throw New Exception("Failed to process function!" & vbCrLf & "Reason: Function already processed.")
         End If
         If prvProcessorEngine Is Nothing Then

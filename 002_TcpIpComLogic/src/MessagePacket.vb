@@ -33,7 +33,7 @@ Public Class MessagePacket
             Return prvSeqId = 1
         End Get
     End Property
-    Public ReadOnly Property IsLastMEssage() As Boolean
+    Public ReadOnly Property IsLastMessage() As Boolean
         Get
             Return prvIsLast
         End Get

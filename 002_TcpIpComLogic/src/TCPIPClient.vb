@@ -9,7 +9,7 @@ Public Class TCPIPClient
     Private prvBuffer As Byte()  ' Incomming data buffer
     Private prvBufferSize As Integer ' Size of data bufer
     Private prvFunctions As SortedList(Of Integer, FunctionCall) ' To store all the functions calls
-    Private prvISClosed As Boolean ' To see if the client has been closed
+    Private prvIsClosed As Boolean ' To see if the client has been closed
     Private prvRemoteIPAddr As String
     ' #############################################################
     ' #### End Private Properties
@@ -38,9 +38,9 @@ Public Class TCPIPClient
     ''' <summary>
     ''' Becomes True on the first CloseClient call and never changes back.
     ''' </summary>
-    Public ReadOnly Property GetISClosed As Boolean
+    Public ReadOnly Property GetIsClosed As Boolean
         Get
-            Return prvISClosed
+            Return prvIsClosed
         End Get
     End Property
     ' #############################################################
@@ -66,11 +66,11 @@ Public Class TCPIPClient
             Try
                 ' Any failure reading the remote endpoint leaves the address as an empty string,
                 ' and that string is passed to every FunctionCall.
-                Dim mydeep As Net.IPEndPoint = CType(prvClient.Client.RemoteEndPoint, Net.IPEndPoint)
-                If mydeep Is Nothing Then
+                Dim remoteEndPoint As Net.IPEndPoint = CType(prvClient.Client.RemoteEndPoint, Net.IPEndPoint)
+                If remoteEndPoint Is Nothing Then
                     prvRemoteIPAddr = ""
                 Else
-                    prvRemoteIPAddr = mydeep.Address.ToString
+                    prvRemoteIPAddr = remoteEndPoint.Address.ToString
                 End If
             Catch ex As Exception
                 prvRemoteIPAddr = ""
@@ -107,9 +107,9 @@ Public Class TCPIPClient
         If Not prvClient Is Nothing Then prvClient.Close()
 
         ' if already closed the leave
-        If prvISClosed = True Then Exit Sub
+        If prvIsClosed = True Then Exit Sub
         ' else close
-        prvISClosed = True
+        prvIsClosed = True
 
         ' clear all functions
         ClearAllFunctions()
@@ -134,7 +134,7 @@ Public Class TCPIPClient
         SyncLock prvClient
             ' A callback that arrives after CloseClient stops here, so reading is never restarted
             ' on a closed client.
-            If prvISClosed Then Exit Sub
+            If prvIsClosed Then Exit Sub
 
             ' If the client is closed then close the system
             If Not prvClient.Connected Then
@@ -190,10 +190,10 @@ Public Class TCPIPClient
         Dim options As String = "" ' this will contain the response to the customer
         Dim sData As Byte() = Nothing
         ' We have a complete message here
-        If msg.ToUpper.CompareTo("<FUNCTION_ID_REQUEST>") = 0 Then
+        If msg.ToUpper.CompareTo(FunctionIdRequest) = 0 Then
             ' Ids come from the shared FunctionIdsFactory instance, not from a per-client counter.
-            Dim nextFuntionId As Integer = FunctionIdsFactory.GetInstance.GetNextFunctionId
-            Dim newFunctionCall As FunctionCall = New FunctionCall(nextFuntionId, Me.prvRemoteIPAddr)
+            Dim nextFunctionId As Integer = FunctionIdsFactory.GetInstance.GetNextFunctionId
+            Dim newFunctionCall As FunctionCall = New FunctionCall(nextFunctionId, Me.prvRemoteIPAddr)
 
             ' Now add all the functions
             AddHandler newFunctionCall.FunctionReceiveIsComplete, AddressOf FunctionCallOkHandler
@@ -207,7 +207,7 @@ Public Class TCPIPClient
             End SyncLock
 
             ' For id 42 the reply is "<FUNCTION_ID>42</FUNCTION_ID>".
-            options = "<FUNCTION_ID>" & nextFuntionId.ToString.Trim & "</FUNCTION_ID>"
+            options = FunctionIdReturnStart & nextFunctionId.ToString.Trim & FunctionIdReturnEnd
             sData = System.Text.Encoding.UTF8.GetBytes(options)
 
             ' Send the message
@@ -221,20 +221,19 @@ Public Class TCPIPClient
             End Try
         Else
             ' This should be adding info to the current function call
-            ' 1.1 Packet types
             ' I will then add the sent data to the prvBuffer
-            Dim recievedMsg As MessagePacket = New MessagePacket(msg)
+            Dim receivedMsg As MessagePacket = New MessagePacket(msg)
 
             ' The packet is rejected if it is an ErrorMsg, or if its function id or sequence id is
             ' below 1. Duplicate sequences are left to AddMessagePart.
-            If (recievedMsg.GetMessagePacketType = mdEnums.MessageType.ErrorMsg) OrElse (recievedMsg.GetFunctionId() < 1) OrElse (recievedMsg.GetSequenceId < 1) Then
+            If (receivedMsg.GetMessagePacketType = mdEnums.MessageType.ErrorMsg) OrElse (receivedMsg.GetFunctionId() < 1) OrElse (receivedMsg.GetSequenceId < 1) Then
                 'MessagePacket The Message needs to be an MessagePacket type message.
                 ' - This can only have function id's > 0
                 ' - The first sequnece position has to be 1
                 ' - The sequence has to be unique within a function call. this will be tested via
                 '   AddMessagePart function
                 ' So if this class does not pass all the above then we fire the invalid function even ...
-                options = "<ERROR>Invalid Packet</ERROR>"
+                options = Error_Response_Start & InvalidPacketResponse & Error_Response_End
                 sData = System.Text.Encoding.UTF8.GetBytes(options)
 
                 ' Nothing is passed as the function here, unlike the handler path, so listeners
@@ -243,24 +242,24 @@ Public Class TCPIPClient
             Else
                 ' It is an MessagePacket and hopefully the sequence is in the right order
                 SyncLock prvFunctions
-                    If prvFunctions.ContainsKey(recievedMsg.GetFunctionId) Then
+                    If prvFunctions.ContainsKey(receivedMsg.GetFunctionId) Then
                         ' See if we can add this message packet to the function
                         Try
                             ' Any exception from AddMessagePart is returned to the client as the
                             ' text inside the ERROR tag.
-                            prvFunctions.Item(recievedMsg.GetFunctionId).AddMessagePart(recievedMsg)
+                            prvFunctions.Item(receivedMsg.GetFunctionId).AddMessagePart(receivedMsg)
                         Catch ex As Exception
                             Err = ex
                         End Try
 
                         If Not Err Is Nothing Then
                             ' we had an issue here
-                            options = "<ERROR>" & Err.Message & "</ERROR>"
+                            options = Error_Response_Start & Err.Message & Error_Response_End
                             sData = System.Text.Encoding.UTF8.GetBytes(options)
                         End If
                     Else
                         ' Invalid function id
-                        options = "<ERROR>Invalid function id</ERROR>"
+                        options = Error_Response_Start & InvalidFunctionIdResponse & Error_Response_End
                         sData = System.Text.Encoding.UTF8.GetBytes(options)
                     End If
                 End SyncLock
@@ -309,7 +308,7 @@ Public Class TCPIPClient
     ''' </summary>
     Private Sub FunctionCallOkHandler(ByVal sender As FunctionCall)
         ' The call we notify of the sender that everything is ok
-        If prvISClosed Then Exit Sub
+        If prvIsClosed Then Exit Sub
         If prvClient.Connected = False Then
             CloseClient()
             Exit Sub
@@ -317,7 +316,7 @@ Public Class TCPIPClient
 
         ' The function has been completed.
         ' We will send the ok response
-        Dim options As String = "<CALL_OK>" & sender.GetFunctionId.ToString & "</CALL_OK>"
+        Dim options As String = FunctionCallOkStart & sender.GetFunctionId.ToString & FunctionCallOkEnd
         Dim sData As Byte() = System.Text.Encoding.UTF8.GetBytes(options)
 
         ' Send the message
@@ -341,7 +340,7 @@ Public Class TCPIPClient
     ''' </summary>
     Private Sub FunctionCallErrHandler(ByVal sender As FunctionCall)
         ' The call we notify of the sender that everything is not ok
-        If prvISClosed Then Exit Sub
+        If prvIsClosed Then Exit Sub
         If prvClient.Connected = False Then
             CloseClient()
             Exit Sub
@@ -349,7 +348,7 @@ Public Class TCPIPClient
 
         ' The function has failed.
         ' We will send the error response
-        Dim options As String = "<CALL_ERR>" & sender.GetFunctionId.ToString & "</CALL_ERR>"
+        Dim options As String = FunctionCallErrStart & sender.GetFunctionId.ToString & FunctionCallErrEnd
         Dim sData As Byte() = System.Text.Encoding.UTF8.GetBytes(options)
 
         ' Send the message
@@ -386,8 +385,8 @@ Public Class TCPIPClient
         ' This is the point we send the response, once we have the info 
 
 
-        Dim msgToSend As String = "<START_RESPONSE_INIT><ID>" & sender.GetFunctionId.ToString & "</ID>"
-        Dim msgToExtendFrag As String = "<START_RESPONSE_FRAG><ID>" & sender.GetFunctionId.ToString & "</ID><SEQ_ID>"
+        Dim msgToSend As String = StartResponseMsgHeader & Function_Id & sender.GetFunctionId.ToString & End_Function_Id
+        Dim msgToExtendFrag As String = StartResponseFragmentMsgHeader & Function_Id & sender.GetFunctionId.ToString & End_Function_Id & Sequence_Id
         Dim fragMsg() As String = Me.GetFragmentedResponse(sender.GetResponse)
         Dim totalFunc As Integer = fragMsg.Length
         Dim sendSuccess As Boolean = True
@@ -396,13 +395,13 @@ Public Class TCPIPClient
         If totalFunc > 0 Then
             fragMsg(0) = msgToSend & fragMsg(0)
             If totalFunc > 1 Then
-                fragMsg(0) = fragMsg(0) & "<END_RESPONSE_FRAG>"
+                fragMsg(0) = fragMsg(0) & EndResponseFragmentMsgHeader
                 For i As Integer = 1 To totalFunc - 1
-                    fragMsg(i) = msgToExtendFrag & (i + 1).ToString & "</SEQ_ID>" & fragMsg(i) & If(i < totalFunc - 1, "<END_RESPONSE_FRAG>", "<END_RESPONSE>")
+                    fragMsg(i) = msgToExtendFrag & (i + 1).ToString & End_Sequence_Id & fragMsg(i) & If(i < totalFunc - 1, EndResponseFragmentMsgHeader, EndResponseMsgHeader)
                 Next
             Else
                 ' A response that fits in one fragment is closed with END_RESPONSE.
-                fragMsg(0) = fragMsg(0) & "<END_RESPONSE>" ' only one
+                fragMsg(0) = fragMsg(0) & EndResponseMsgHeader ' only one
             End If
 
             'send the messages

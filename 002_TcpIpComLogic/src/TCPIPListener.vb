@@ -218,14 +218,12 @@ Public Class TCPIPListener
         ' exits before calling EndAcceptTcpClient.
         prvIsStarted = False
 
-        Dim exc As Exception
         ' Clients are closed while the listener is still open; ListenerClosed is raised even if
         ' Stop throws, since that error is caught here.
         RemoveAllTCPIPClients()
         Try
             prvListener.Stop()
         Catch ex As Exception
-            exc = ex
         End Try
 
         '--------------------------------------------------------------------------------------------------
@@ -275,7 +273,7 @@ Public Class TCPIPListener
                 RemoveHandler c.InvalidFunctionCall, AddressOf InvalidFunctionCallHandler
                 RemoveHandler c.FunctionIsProcessed, AddressOf FunctionIsProcessedHandler
                 RemoveHandler c.FunctionResponseSent, AddressOf FunctionResponseSentHandler
-                If c IsNot Nothing AndAlso c.GetISClosed = False Then
+                If c IsNot Nothing AndAlso c.GetIsClosed = False Then
 
                     c.CloseClient()
                 End If

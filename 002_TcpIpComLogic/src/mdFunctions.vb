@@ -21,19 +21,18 @@ Public Module mdFunctions
             Return ""
         End If
 
-        Dim msgValue As String = ""
-        msgValue = whatString.Substring(startTagIdx + startTag.Length, endTagIdx - startTagIdx - startTag.Length)
+        Dim msgValue As String = whatString.Substring(startTagIdx + startTag.Length, endTagIdx - startTagIdx - startTag.Length)
         ' With removeFromMain the tag pair and its value are cut out of whatString. For example,
         ' "<ID>42</ID>rest" returns "42" and leaves "rest".
         If removeFromMain Then
-            Dim NueString As String = ""
+            Dim remainder As String = ""
             If startTagIdx > 0 Then
-                NueString = whatString.Substring(0, startTagIdx)
+                remainder = whatString.Substring(0, startTagIdx)
             End If
             If endTagIdx + endTag.Length < whatString.Length Then
-                NueString += whatString.Substring(endTagIdx + endTag.Length)
+                remainder += whatString.Substring(endTagIdx + endTag.Length)
             End If
-            whatString = NueString.Trim()
+            whatString = remainder.Trim()
         End If
         Return msgValue
 
@@ -56,9 +55,9 @@ Public Module mdFunctions
 
         ' 20240315 gives year 2024, month 3, day 15. An impossible day such as 20150231 fails in
         ' the DateTime constructor, which makes this return False.
-        Dim year As Integer = CInt(dateValue \ 10000)
-        Dim month As Integer = CInt((dateValue - year * 10000) \ 100)
-        Dim day As Integer = CInt((dateValue - year * 10000 - month * 100))
+        Dim year As Integer = dateValue \ 10000
+        Dim month As Integer = (dateValue - year * 10000) \ 100
+        Dim day As Integer = dateValue - year * 10000 - month * 100
         If month < 1 OrElse month > 12 Then Return False
         Dim hour As Integer
         Dim minute As Integer
