@@ -38,8 +38,7 @@ Public Class ExchangeConnector
   ''' valid GUID string, or the Guid constructor throws.
   ''' </summary>
   Public Function GetOriginalExchangeIdPropGuid() As System.Guid
-    Dim ugd As System.Guid = New System.Guid(prvOriginalExchIdGuid)
-    Return (ugd)
+    Return New System.Guid(prvOriginalExchIdGuid)
   End Function
 
   ''' <summary>
@@ -47,8 +46,7 @@ Public Class ExchangeConnector
   ''' string, or the Guid constructor throws.
   ''' </summary>
   Public Function GetPC_CADDIE_ID_PropGuid() As System.Guid
-    Dim ugd As System.Guid = New System.Guid(prvPropGuid)
-    Return (ugd)
+    Return New System.Guid(prvPropGuid)
   End Function
 
   ReadOnly Property GetServerURL As String
@@ -109,7 +107,6 @@ Public Class ExchangeConnector
     Dim userMailbox As New Mailbox(prvMailbox)
     Dim view As New ItemView(999)
     Dim userInbox As New FolderId(whatFolder, userMailbox)
-    Dim sfCollection As New SearchFilter.SearchFilterCollection(LogicalOperator.Or)
     Dim results As FindItemsResults(Of Item) = Nothing
     Dim result As Item
     Dim oof As OofSettings
@@ -359,7 +356,6 @@ Public Class ExchangeConnector
     Dim bAppointment As Appointment
     Dim sfc As SearchFilter.SearchFilterCollection
     Dim iid As ItemId
-    Dim retAppointment As Appointment
     Dim result As Item
     Dim view As ItemView
     Dim sfIDExists As SearchFilter
@@ -965,7 +961,7 @@ Public Class ExchangeConnector
   ''' <summary>
   ''' Returns False and writes nothing when the appointment already has these times.
   ''' </summary>
-  Public Function OverwriteApointmentDateTime(whatId As String, whatStart As DateTime, whatEnd As DateTime) As Boolean
+  Public Function OverwriteAppointmentDateTime(whatId As String, whatStart As DateTime, whatEnd As DateTime) As Boolean
     Dim app As Appointment = Appointment.Bind(prvService, New ItemId(whatId), New PropertySet(BasePropertySet.FirstClassProperties))
 
     If app.Start = whatStart AndAlso app.[End] = whatEnd Then
@@ -996,7 +992,6 @@ Public Class ExchangeConnector
     Dim folderview As FolderView = New FolderView(100)
     Dim sf As SearchFilter
     Dim results As FindFoldersResults
-    Dim nf As CalendarFolder
 
     folderview.PropertySet = New PropertySet(BasePropertySet.IdOnly)
     ' Specify the DisplayName property as an additional property to retrieve.
@@ -1195,7 +1190,6 @@ Public Class ExchangeConnector
   Public Function GetDeletedAppointments(whatSyncState As String, whatCalendar As String, ByRef newSyncState As String) As List(Of String)
     Dim deletedAppointments As New List(Of String)
     Dim changes As ChangeCollection(Of ItemChange)
-    Dim theException As Exception
     Dim calFolder As Folder = GetCalendarFolderByNameNoCreate(whatCalendar)
 
     If calFolder Is Nothing Then Throw New Exception("Calendar folder " & whatCalendar & " not found!")
@@ -1209,7 +1203,6 @@ Public Class ExchangeConnector
                                          SyncFolderItemsScope.NormalItems,
                                          whatSyncState)
     For Each ii As ItemChange In changes
-      theException = Nothing
       ' Delete changes carry only the item id, so this list holds Exchange UniqueIds, unlike the
       ' changed readers, which return PC_CADDIE_ID values.
       If ii.ChangeType = ChangeType.Delete Then
@@ -1229,7 +1222,6 @@ Public Class ExchangeConnector
     Dim theException As Exception
     Dim calFolder As Folder
     Dim pccIdpropDef As ExtendedPropertyDefinition
-    Dim theEx As ExtendedProperty
 
     pccIdpropDef = GetGALTAFENIdPropDef()
     calFolder = GetCalendarFolderByNameNoCreate(whatCalendar)
@@ -1279,7 +1271,6 @@ Public Class ExchangeConnector
     Dim theException As Exception
     Dim calFolder As Folder
     Dim pccIdpropDef As ExtendedPropertyDefinition
-    Dim theEx As ExtendedProperty
 
     pccIdpropDef = GetGALTAFENIdPropDef()
     calFolder = Folder.Bind(prvService, WellKnownFolderName.Contacts)
@@ -1351,7 +1342,7 @@ Public Class ExchangeConnector
                              whatBusinessMobile As String,
                              whatBusinessFax As String,
                              whatBusinessWWW As String) As String
-    Dim newG As Contact
+    Dim newContact As Contact
     Dim pccIdPropDef As ExtendedPropertyDefinition
 
     If whatPC_CADDIE_Id Is Nothing Then whatPC_CADDIE_Id = ""
@@ -1377,122 +1368,122 @@ Public Class ExchangeConnector
     whatPC_CADDIE_Id = whatPC_CADDIE_Id.Trim
     whatInitials = whatInitials.Trim
 
-    newG = New Contact(prvService)
+    newContact = New Contact(prvService)
 
-    newG.JobTitle = whatTitle
-    newG.GivenName = whatGivenName
-    newG.Surname = whatSurName
+    newContact.JobTitle = whatTitle
+    newContact.GivenName = whatGivenName
+    newContact.Surname = whatSurName
     ' Contacts are filed as "Surname, GivenName" followed by the company.
-    newG.FileAsMapping = FileAsMapping.SurnameCommaGivenNameCompany
-    newG.Birthday = whatBirthDay
-    newG.CompanyName = whatCompanyName
-    newG.Department = whatDepartment
-    newG.Initials = whatInitials
+    newContact.FileAsMapping = FileAsMapping.SurnameCommaGivenNameCompany
+    newContact.Birthday = whatBirthDay
+    newContact.CompanyName = whatCompanyName
+    newContact.Department = whatDepartment
+    newContact.Initials = whatInitials
     If whatPrimaryPhone Is Nothing Then whatPrimaryPhone = ""
     If whatHomeStreet.Length > 0 OrElse
         whatHomePostalCode.Length > 0 OrElse
         whatHomeTown.Length > 0 OrElse whatHomeCountry.Length > 0 Then
-      newG.PhysicalAddresses.Item(PhysicalAddressKey.Home) = New PhysicalAddressEntry()
+      newContact.PhysicalAddresses.Item(PhysicalAddressKey.Home) = New PhysicalAddressEntry()
       If whatHomeStreet.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Home).Street = whatHomeStreet
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Home).Street = whatHomeStreet
       End If
       If whatHomePostalCode.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Home).PostalCode = whatHomePostalCode
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Home).PostalCode = whatHomePostalCode
       End If
       If whatHomeTown.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Home).City = whatHomeTown
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Home).City = whatHomeTown
       End If
       If whatHomeCountry.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Home).CountryOrRegion = whatHomeCountry
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Home).CountryOrRegion = whatHomeCountry
       End If
     End If
 
     If whatBusinessStreet.Length > 0 OrElse
         whatBusinessPO.Length > 0 OrElse
         whatBusinessTown.Length > 0 OrElse whatBusinessCountry.Length > 0 Then
-      newG.PhysicalAddresses.Item(PhysicalAddressKey.Business) = New PhysicalAddressEntry()
+      newContact.PhysicalAddresses.Item(PhysicalAddressKey.Business) = New PhysicalAddressEntry()
       If whatBusinessStreet.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Business).Street = whatBusinessStreet
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Business).Street = whatBusinessStreet
       End If
       If whatBusinessPO.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Business).PostalCode = whatBusinessPO
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Business).PostalCode = whatBusinessPO
       End If
       If whatBusinessTown.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Business).City = whatBusinessTown
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Business).City = whatBusinessTown
       End If
       If whatBusinessCountry.Length > 0 Then
-        newG.PhysicalAddresses.Item(PhysicalAddressKey.Business).CountryOrRegion = whatBusinessCountry
+        newContact.PhysicalAddresses.Item(PhysicalAddressKey.Business).CountryOrRegion = whatBusinessCountry
       End If
     End If
     whatPrimaryPhone = whatPrimaryPhone.Trim
     If whatPrimaryFax Is Nothing Then whatPrimaryFax = ""
     whatPrimaryFax = whatPrimaryFax.Trim
     If whatPrimaryPhone.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.PrimaryPhone) = whatPrimaryPhone
+      newContact.PhoneNumbers.Item(PhoneNumberKey.PrimaryPhone) = whatPrimaryPhone
     End If
     If whatPrimaryFax.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.HomeFax) = whatPrimaryFax
+      newContact.PhoneNumbers.Item(PhoneNumberKey.HomeFax) = whatPrimaryFax
     End If
 
     If whatHomePhone Is Nothing Then whatHomePhone = ""
     whatHomePhone = whatHomePhone.Trim
     If whatHomePhone.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.HomePhone) = whatHomePhone
+      newContact.PhoneNumbers.Item(PhoneNumberKey.HomePhone) = whatHomePhone
     End If
 
     If whatMobilePhone Is Nothing Then whatMobilePhone = ""
     whatMobilePhone = whatMobilePhone.Trim
     If whatMobilePhone.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.MobilePhone) = whatMobilePhone
+      newContact.PhoneNumbers.Item(PhoneNumberKey.MobilePhone) = whatMobilePhone
     End If
 
     If whatCompanyPhone Is Nothing Then whatCompanyPhone = ""
     whatCompanyPhone = whatCompanyPhone.Trim
     If whatCompanyPhone.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.CompanyMainPhone) = whatCompanyPhone
+      newContact.PhoneNumbers.Item(PhoneNumberKey.CompanyMainPhone) = whatCompanyPhone
     End If
 
     If whatEmail1 Is Nothing Then whatEmail1 = ""
     whatEmail1 = whatEmail1.Trim
     If whatEmail1.Length > 0 Then
-      newG.EmailAddresses.Item(EmailAddressKey.EmailAddress1) = New EmailAddress(whatEmail1)
+      newContact.EmailAddresses.Item(EmailAddressKey.EmailAddress1) = New EmailAddress(whatEmail1)
     End If
 
     If whatEmail2 Is Nothing Then whatEmail2 = ""
     whatEmail2 = whatEmail2.Trim
     If whatEmail2.Length > 0 Then
-      newG.EmailAddresses.Item(EmailAddressKey.EmailAddress2) = New EmailAddress(whatEmail2)
+      newContact.EmailAddresses.Item(EmailAddressKey.EmailAddress2) = New EmailAddress(whatEmail2)
     End If
 
     If whatEmail3 Is Nothing Then whatEmail3 = ""
     whatEmail3 = whatEmail3.Trim
     If whatEmail3.Length > 0 Then
-      newG.EmailAddresses.Item(EmailAddressKey.EmailAddress3) = New EmailAddress(whatEmail3)
+      newContact.EmailAddresses.Item(EmailAddressKey.EmailAddress3) = New EmailAddress(whatEmail3)
     End If
 
     If whatBusinessPhone.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.BusinessPhone) = whatBusinessPhone
+      newContact.PhoneNumbers.Item(PhoneNumberKey.BusinessPhone) = whatBusinessPhone
     End If
 
     If whatBusinessMobile.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.BusinessPhone2) = whatBusinessMobile
+      newContact.PhoneNumbers.Item(PhoneNumberKey.BusinessPhone2) = whatBusinessMobile
     End If
     If whatBusinessFax.Length > 0 Then
-      newG.PhoneNumbers.Item(PhoneNumberKey.BusinessFax) = whatBusinessFax
+      newContact.PhoneNumbers.Item(PhoneNumberKey.BusinessFax) = whatBusinessFax
     End If
 
     If whatBusinessWWW.Length > 0 Then
-      newG.BusinessHomePage = whatBusinessWWW
+      newContact.BusinessHomePage = whatBusinessWWW
     End If
 
     ' The ID is stored only when non-empty, so a contact added without it is later seen as
     ' untagged.
     If whatPC_CADDIE_Id.Length > 0 Then
       pccIdPropDef = GetGALTAFENIdPropDef()
-      newG.SetExtendedProperty(pccIdPropDef, whatPC_CADDIE_Id)
+      newContact.SetExtendedProperty(pccIdPropDef, whatPC_CADDIE_Id)
     End If
-    newG.Save()
-    Return (newG.Id.UniqueId)
+    newContact.Save()
+    Return (newContact.Id.UniqueId)
 
   End Function
 
@@ -1517,13 +1508,13 @@ Public Class ExchangeConnector
   ''' one written by AddGaltaFenIdToAppointment.
   ''' </summary>
   Private Function GetOriginalExchangeIdPropDef() As ExtendedPropertyDefinition
-    Dim pccIdPropDef As ExtendedPropertyDefinition
+    Dim origExcIdPropDef As ExtendedPropertyDefinition
 
-    pccIdPropDef = New ExtendedPropertyDefinition(
+    origExcIdPropDef = New ExtendedPropertyDefinition(
       GetOriginalExchangeIdPropGuid(),
       "ORIGINAL_EXCHANGE_ID",
       MapiPropertyType.String)
-    Return (pccIdPropDef)
+    Return (origExcIdPropDef)
   End Function
 
 End Class

@@ -510,7 +510,7 @@ Public Class ExchangeFunctionProcessorEngine
                     ' The end is the start plus DURATION minutes, so a duration of 90 from 09:30
                     ' ends at 11:00.
                     endDate = startDate.AddMinutes(durationInMinutes)
-                    result = prvConnector.OverwriteApointmentDateTime(appointIdStr, startDate, endDate)
+                    result = prvConnector.OverwriteAppointmentDateTime(appointIdStr, startDate, endDate)
                 Catch ex As Exception
                     error1 = ex
                 End Try
