@@ -2,7 +2,6 @@ Imports System.Xml
 Imports TcpIpComLogic
 Imports TcpIpComLogic.mdEnums.FunctionProcessResultType
 Imports Microsoft.Exchange.WebServices.Data
-Imports PCC_SMCL
 
 ''' <summary>
 ''' Carries out named requests against one Exchange mailbox. Each reply is RESULT_OK with
@@ -90,7 +89,7 @@ Public Class ExchangeFunctionProcessorEngine
 
             ' Unknown names return -1 with FUNCTION_NOT_FOUND rather than throwing.
             Case Else
-                Return New FunctionProcessResponse(-1, FUNCTION_NOT_FOUND)
+                Return New FunctionProcessResponse(RESULT_ERR, FUNCTION_NOT_FOUND)
         End Select
 
     End Function
@@ -113,7 +112,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim sbuilder As New System.Text.StringBuilder()
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
@@ -127,7 +126,7 @@ Public Class ExchangeFunctionProcessorEngine
                     pcc_id = whatParams(ctr).GetValue.Trim
             End Select
         Next
-        If appointId.Length = 0 OrElse pcc_id.Length = 0 Then Return New FunctionProcessResponse(-1, "Missing appointment id.")
+        If appointId.Length = 0 OrElse pcc_id.Length = 0 Then Return New FunctionProcessResponse(RESULT_ERR, "Missing appointment id.")
         Try
             prvConnector.AddGaltaFenIdToAppointment(appointId, pcc_id)
         Catch ex As Exception
@@ -136,7 +135,7 @@ Public Class ExchangeFunctionProcessorEngine
         If appError Is Nothing Then
             Return New FunctionProcessResponse(RESULT_OK, "")
         Else
-            Return New FunctionProcessResponse(-1, appError.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
     End Function
 
@@ -159,7 +158,7 @@ Public Class ExchangeFunctionProcessorEngine
 
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
@@ -175,10 +174,10 @@ Public Class ExchangeFunctionProcessorEngine
 
         Next
         If calendarNameStr.Length = 0 AndAlso appointIDstr.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "Calendar name is missing.")
+            Return New FunctionProcessResponse(RESULT_ERR, "Calendar name is missing.")
         End If
         If appointIDstr.Length = 0 AndAlso pcc_caddie_idStr.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "Appointment's id is missing.")
+            Return New FunctionProcessResponse(RESULT_ERR, "Appointment's id is missing.")
         End If
 
         result = prvConnector.GetAppointment(calendarNameStr, appointIDstr, pcc_caddie_idStr)
@@ -279,7 +278,7 @@ Public Class ExchangeFunctionProcessorEngine
         pcc_caddie_id = Me.GetPC_CADDIE_IdFromItem(result)
         If pcc_caddie_id.Length > 0 Then AddProperty(sbuilder, "PC_CADDIE_ID", pcc_caddie_id)
 
-        Return New FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, sbuilder.ToString)
+        Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
 
     End Function
 
@@ -303,7 +302,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim sbuilder As New System.Text.StringBuilder()
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
@@ -368,7 +367,7 @@ Public Class ExchangeFunctionProcessorEngine
             Next
             Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
 
@@ -391,7 +390,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim appItem As Item
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
@@ -439,7 +438,7 @@ Public Class ExchangeFunctionProcessorEngine
             Next
             Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
     ''' <summary>
@@ -466,7 +465,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim startDate As DateTime
         Dim endDate As DateTime
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         paramsNum = whatParams.Length
         For ctr = 0 To paramsNum - 1
@@ -484,13 +483,13 @@ Public Class ExchangeFunctionProcessorEngine
         Next
         If appointIdStr.Length = 0 OrElse appointDateStr.Length = 0 OrElse
             appointTimeStr.Length = 0 OrElse appointDurationStr.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_APPOINTMENT_PARAMS")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_APPOINTMENT_PARAMS")
         End If
         If IsNumeric(appointDateStr) AndAlso IsNumeric(appointTimeStr) AndAlso IsNumeric(appointDurationStr) Then
             ' After the numeric check, only the date length is enforced. Unlike
             ' AddAppointment, there is no year range here.
             If appointDateStr.Length <> 8 Then
-                Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_PARAMS")
+                Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_PARAMS")
             Else
                 appointYearStr = appointDateStr.Substring(0, 4)
                 startYear = CInt(appointYearStr)
@@ -524,11 +523,11 @@ Public Class ExchangeFunctionProcessorEngine
                         Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>CHANGED</NAME><VALUE>FALSE</VALUE></RESULTPARAM>")
                     End If
                 Else
-                    Return New FunctionProcessResponse(-1, error1.Message)
+                    Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
                 End If
             End If
         Else
-            Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_PARAMS")
+            Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_PARAMS")
         End If
     End Function
 
@@ -565,9 +564,9 @@ Public Class ExchangeFunctionProcessorEngine
         ' APP_ID, LOG_DATE, LOG_TIME and LOG_MSG are required, and LOG_TYPE may be empty. Any
         ' missing one returns MISSING_PARAMETERS.
         If uniqueId.Length = 0 OrElse logDate.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_PARAMETERS")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_PARAMETERS")
         ElseIf logTime.Length = 0 OrElse logMsg.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_PARAMETERS")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_PARAMETERS")
         Else
             Try
                 ' Only the construction of the log entry is guarded. Its exception message is
@@ -582,7 +581,7 @@ Public Class ExchangeFunctionProcessorEngine
                 LogsHandlerEngine.GetInstance.AddLogMessage(logMsgObj)
                 Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>LOG_SENT</NAME><VALUE>OK</VALUE></RESULTPARAM>")
             Else
-                Return New FunctionProcessResponse(-1, error1.Message)
+                Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
             End If
         End If
 
@@ -640,7 +639,7 @@ Public Class ExchangeFunctionProcessorEngine
 
         ' Every later step uses the connector, so an engine with no mailbox stops here.
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         For ctr = 0 To whatParams.Length - 1
@@ -718,7 +717,7 @@ Public Class ExchangeFunctionProcessorEngine
         ' error_startDate stays False.
         If error_startDate = True Then
             If strDate.Length <> 8 OrElse Not IsNumeric(strDate) Then
-                Return New FunctionProcessResponse(-1, "MISSING_APPOINTMENT_DATE")
+                Return New FunctionProcessResponse(RESULT_ERR, "MISSING_APPOINTMENT_DATE")
             Else
                 ' IsNumeric also accepts forms such as 12.5, and CInt then rounds to the
                 ' nearest even integer, so a numeric value need not be a whole number.
@@ -728,16 +727,16 @@ Public Class ExchangeFunctionProcessorEngine
                     Try
                         startDate = GetDateFromNumber(intDate)
                     Catch ex As Exception
-                        Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_DATE")
+                        Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DATE")
                     End Try
                 Else
-                    Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_DATE")
+                    Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DATE")
                 End If
             End If
         End If
         If error_startTime = True Then
             If strTime.Length = 0 OrElse Not IsNumeric(strTime) Then
-                Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_TIME")
+                Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_TIME")
             Else
                 ' START_TIME is kept as raw minutes after midnight. It is not combined with
                 ' the date here; both go to the connector separately.
@@ -746,7 +745,7 @@ Public Class ExchangeFunctionProcessorEngine
         End If
         If error_duration = True Then
             If duration.Length = 0 OrElse Not IsNumeric(duration) Then
-                Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_DURATION")
+                Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DURATION")
             End If
             ' Only reached when DURATION is non-empty and numeric, because the check above
             ' returns first.
@@ -793,7 +792,7 @@ Public Class ExchangeFunctionProcessorEngine
             ' SAVED TRUE is returned whenever the connector call does not throw.
             Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>SAVED</NAME><VALUE>TRUE</VALUE></RESULTPARAM>")
         Else
-            Return New FunctionProcessResponse(-1, error2.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error2.Message)
         End If
 
     End Function
@@ -848,7 +847,7 @@ Public Class ExchangeFunctionProcessorEngine
 
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         For ctr = 0 To whatParams.Length - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -923,10 +922,10 @@ Public Class ExchangeFunctionProcessorEngine
         ' PC_CADDIE_ID and LOCATION are the only text fields required to create an
         ' appointment. CALENDAR and CATEGORY go through as empty strings when absent.
         If pccID.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_APPOINTMENT_PCC_ID")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_APPOINTMENT_PCC_ID")
         End If
         If location.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_LOCATION")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_LOCATION")
         End If
         ' START_DATE, START_TIME and DURATION must all be present and numeric, and the date
         ' must be exactly eight characters. Any failure returns the single code
@@ -935,7 +934,7 @@ Public Class ExchangeFunctionProcessorEngine
             startDateStr.Length <> 8 OrElse (Not IsNumeric(startDateStr)) OrElse
             startTimeStr.Length = 0 OrElse (Not IsNumeric(startTimeStr)) OrElse
             durationStr.Length = 0 OrElse (Not IsNumeric(durationStr)) Then
-            Return New FunctionProcessResponse(-1, "MISSING_APPOINTMENT_DATE")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_APPOINTMENT_DATE")
         End If
         'Check if the date is OK
         Dim appointmentDate As Integer = CInt(startDateStr)
@@ -946,11 +945,11 @@ Public Class ExchangeFunctionProcessorEngine
                 validDate = GetDateFromNumber(appointmentDate)
 
             Catch ex As Exception
-                Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_DATE")
+                Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DATE")
             End Try
 
         Else
-            Return New FunctionProcessResponse(-1, "INVALID_APPOINTMENT_DATE")
+            Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DATE")
         End If
         ' START_TIME counts minutes after midnight.
         minutesAfterMidnight = CInt(startTimeStr)
@@ -1002,7 +1001,7 @@ Public Class ExchangeFunctionProcessorEngine
         If appError Is Nothing Then
             Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>AppointmentId</NAME><VALUE>" & CStr(apointId) & "</VALUE></RESULTPARAM>")
         Else
-            Return New FunctionProcessResponse(-1, appError.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
     End Function
 
@@ -1075,7 +1074,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ctr As Integer
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         For ctr = 0 To whatParams.Length - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -1175,7 +1174,7 @@ Public Class ExchangeFunctionProcessorEngine
         ' The contact can be found by its mailbox id in CONTACTID or by PC_CADDIE_ID_IN. At
         ' least one of the two must be non-empty.
         If cid.Length = 0 AndAlso pccId_in.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_CONTACT_ID")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_CONTACT_ID")
         End If
 
         ' A BIRTHDAY that is empty, non-numeric, outside the exclusive range
@@ -1237,7 +1236,7 @@ Public Class ExchangeFunctionProcessorEngine
         If appError Is Nothing Then
             Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>SAVED</NAME><VALUE>TRUE</VALUE></RESULTPARAM>")
         Else
-            Return New FunctionProcessResponse(-1, appError.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
     End Function
 
@@ -1266,7 +1265,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ssinside As Integer
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         For ctr = 0 To whatParams.Length - 1
@@ -1315,10 +1314,10 @@ Public Class ExchangeFunctionProcessorEngine
                         error1 = ex
                     End Try
                     If error1 IsNot Nothing Then
-                        Return New FunctionProcessResponse(-1, "INVALID_DATE_FORMAT")
+                        Return New FunctionProcessResponse(RESULT_ERR, "INVALID_DATE_FORMAT")
                     End If
                 Else
-                    Return New FunctionProcessResponse(-1, "INVALID_DATE_FORMAT")
+                    Return New FunctionProcessResponse(RESULT_ERR, "INVALID_DATE_FORMAT")
                 End If
             End If
         End If
@@ -1354,7 +1353,7 @@ Public Class ExchangeFunctionProcessorEngine
             Next
             Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
 
@@ -1387,7 +1386,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim tagBusinessPostCode As String = "BUSINESS_POST_CODE"
         Dim tagBusinessTown As String = "BUSINESS_TOWN"
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         contactId = ""
@@ -1405,7 +1404,7 @@ Public Class ExchangeFunctionProcessorEngine
             End If
         Next
         If contactId.Length = 0 AndAlso pccid.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_PARAMETER_CONTACTID")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_PARAMETER_CONTACTID")
         End If
 
         contactFound = prvConnector.GetContact(contactId, pccid)
@@ -1666,7 +1665,7 @@ Public Class ExchangeFunctionProcessorEngine
     ''' </summary>
     Private Function DisconnectMailbox() As TcpIpComLogic.FunctionProcessResponse
         If prvConnector IsNot Nothing Then prvConnector = Nothing
-        Return New TcpIpComLogic.FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, "DISCONNECTED")
+        Return New TcpIpComLogic.FunctionProcessResponse(RESULT_OK, "DISCONNECTED")
     End Function
 
     ''' <summary>
@@ -1684,7 +1683,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim error1 As Exception
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         For ctr = 0 To whatParams.Length - 1
@@ -1701,7 +1700,7 @@ Public Class ExchangeFunctionProcessorEngine
             End Select
         Next
         If itemId.Length = 0 AndAlso pcc_id.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "MISSING_PARAMETER_ITEM_ID")
+            Return New FunctionProcessResponse(RESULT_ERR, "MISSING_PARAMETER_ITEM_ID")
         End If
 
         ' Only the exact text TRUE turns on hard delete. The value is not upper-cased here,
@@ -1717,7 +1716,7 @@ Public Class ExchangeFunctionProcessorEngine
             error1 = ex
         End Try
         If error1 IsNot Nothing Then
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         Else
             ' Success returns RESULT_OK with no tags.
             Return New FunctionProcessResponse(RESULT_OK, "")
@@ -1738,7 +1737,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim sbuilder As New System.Text.StringBuilder()
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         For ctr = 0 To whatParams.Length - 1
             paramName = whatParams(ctr).GetName.Trim().ToUpper()
@@ -1749,7 +1748,7 @@ Public Class ExchangeFunctionProcessorEngine
             End If
         Next
         If calendarName.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "CALENDAR_NAME_NOT_SET")
+            Return New FunctionProcessResponse(RESULT_ERR, "CALENDAR_NAME_NOT_SET")
         End If
         Try
             result = prvConnector.GetSyncStateForCalendar(calendarName)
@@ -1758,9 +1757,9 @@ Public Class ExchangeFunctionProcessorEngine
         End Try
         If error1 Is Nothing Then
             Me.AddProperty(sbuilder, "SYNC_STATE", result)
-            Return New FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, sbuilder.ToString)
+            Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
 
     End Function
@@ -1780,7 +1779,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ctr As Integer
         Dim sbuilder As New System.Text.StringBuilder()
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         paramsNum = whatParams.Length
@@ -1797,7 +1796,7 @@ Public Class ExchangeFunctionProcessorEngine
         Next
 
         If calendarNameStr.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "CALENDAR_NAME_NOT_SET")
+            Return New FunctionProcessResponse(RESULT_ERR, "CALENDAR_NAME_NOT_SET")
         End If
 
         Try
@@ -1814,9 +1813,9 @@ Public Class ExchangeFunctionProcessorEngine
             For ctr = 0 To paramsNum - 1
                 Me.AddProperty(sbuilder, "APPOINTMENT" & ctr.ToString, results(ctr))
             Next
-            Return New FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, sbuilder.ToString)
+            Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
 
@@ -1835,7 +1834,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ctr As Integer
         Dim sbuilder As New System.Text.StringBuilder()
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         paramsNum = whatParams.Length
@@ -1852,7 +1851,7 @@ Public Class ExchangeFunctionProcessorEngine
         Next
 
         If calendarNameStr.Length = 0 Then
-            Return New FunctionProcessResponse(-1, "CALENDAR_NAME_NOT_SET")
+            Return New FunctionProcessResponse(RESULT_ERR, "CALENDAR_NAME_NOT_SET")
         End If
 
         Try
@@ -1867,9 +1866,9 @@ Public Class ExchangeFunctionProcessorEngine
             For ctr = 0 To paramsNum - 1
                 Me.AddProperty(sbuilder, "APPOINTMENT" & ctr.ToString, results(ctr))
             Next
-            Return New FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, sbuilder.ToString)
+            Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
 
@@ -1888,7 +1887,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim sbuilder As New System.Text.StringBuilder()
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
 
         paramsNum = whatParams.Length
@@ -1913,9 +1912,9 @@ Public Class ExchangeFunctionProcessorEngine
             For ctr = 0 To paramsNum - 1
                 Me.AddProperty(sbuilder, "CONTACT" & ctr.ToString, results(ctr))
             Next
-            Return New FunctionProcessResponse(TcpIpComLogic.mdEnums.FunctionProcessResultType.RESULT_OK, sbuilder.ToString)
+            Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
-            Return New FunctionProcessResponse(-1, error1.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, error1.Message)
         End If
     End Function
 
@@ -1960,7 +1959,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim ctr As Integer
 
         If prvConnector Is Nothing Then
-            Return New FunctionProcessResponse(-1, "NOT_CONNECTED_TO_MAILBOX")
+            Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
         End If
         For ctr = 0 To whatParams.Length - 1
             paramName = whatParams(ctr).GetName.Trim.ToUpper
@@ -2089,7 +2088,7 @@ Public Class ExchangeFunctionProcessorEngine
         If appError Is Nothing Then
             Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>ContactId</NAME><VALUE>" & CStr(cid) & "</VALUE></RESULTPARAM>")
         Else
-            Return New FunctionProcessResponse(-1, appError.Message)
+            Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
     End Function
     Private Function ConnectToMailbox(ByVal whatParams() As TcpIpComLogic.FunctionParameter) As TcpIpComLogic.FunctionProcessResponse
