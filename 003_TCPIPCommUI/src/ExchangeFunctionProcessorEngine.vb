@@ -292,8 +292,8 @@ Public Class ExchangeFunctionProcessorEngine
         Dim paramName As String
         Dim error1 As Exception
         Dim syncState As String
-        Dim csvString As String
-        Dim strXMLtags As String = ""
+        Dim categoryStr As String
+        Dim allDayStr As String = ""
         Dim calendarNameStr As String = ""
         Dim lastSyncState As String = ""
         Dim onlyReadStr As String = ""
@@ -337,16 +337,16 @@ Public Class ExchangeFunctionProcessorEngine
             paramsNum = results.Count
             For ctr = 0 To paramsNum - 1
                 If results(ctr).Categories.Count > 0 Then
-                    csvString = results(ctr).Categories.Item(0).Trim
+                    categoryStr = results(ctr).Categories.Item(0).Trim
                 Else
                     ' Appointments without a category report Green.
-                    csvString = "Green"
+                    categoryStr = "Green"
                 End If
                 If results(ctr).IsAllDayEvent Then
                     ' The all-day flag is written as TRUE or FALSE in capitals here.
-                    strXMLtags = "TRUE"
+                    allDayStr = "TRUE"
                 Else
-                    strXMLtags = "FALSE"
+                    allDayStr = "FALSE"
                 End If
                 ' The twelve fields are joined with @# in this fixed order: id, start
                 ' yyyyMMdd:HHmmss, duration minutes, subject, body, location, category,
@@ -358,8 +358,8 @@ Public Class ExchangeFunctionProcessorEngine
                                 results(ctr).Subject & "@#" &
                                 results(ctr).Body.Text & "@#" &
                                 results(ctr).Location & "@#" &
-                                csvString & "@#" &
-                                strXMLtags & "@#" &
+                                categoryStr & "@#" &
+                                allDayStr & "@#" &
                                 CInt(results(ctr).Importance).ToString & "@#" &
                                 CInt(results(ctr).Sensitivity).ToString & "@#" &
                                 CInt(results(ctr).LegacyFreeBusyStatus).ToString & "@#" &
@@ -382,12 +382,11 @@ Public Class ExchangeFunctionProcessorEngine
         Dim results() As Appointment
         Dim paramName As String
         Dim error1 As Exception
-        Dim csvString As String
-        Dim strXMLtags As String = ""
+        Dim categoryStr As String
+        Dim allDayStr As String = ""
         Dim calendarNameStr As String
         Dim ctr As Integer
         Dim sbuilder As New System.Text.StringBuilder()
-        Dim appItem As Item
 
         If prvConnector Is Nothing Then
             Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
@@ -412,29 +411,28 @@ Public Class ExchangeFunctionProcessorEngine
             For ctr = 0 To paramsNum - 1
                 If results(ctr).Categories.Count = 0 Then
                     ' Appointments without a category report Green Category here.
-                    csvString = "Green Category"
+                    categoryStr = "Green Category"
                 Else
-                    csvString = results(ctr).Categories.Item(0).Trim
+                    categoryStr = results(ctr).Categories.Item(0).Trim
                 End If
                 If results(ctr).IsAllDayEvent Then
                     ' The all-day flag is written as True or False in mixed case here.
-                    strXMLtags = "True"
+                    allDayStr = "True"
                 Else
-                    strXMLtags = "False"
+                    allDayStr = "False"
                 End If
-                appItem = (results(ctr))
                 Me.AddProperty(sbuilder, "APPID_" & ctr.ToString, results(ctr).Id.UniqueId & "@#" &
                                results(ctr).Start.ToString("yyyyMMdd:HHmmss") & "@#" &
                                 results(ctr).Duration.TotalMinutes.ToString & "@#" &
                                 results(ctr).Subject & "@#" &
-                                CType(results(ctr), Item).Body.Text & "@#" &
+                                results(ctr).Body.Text & "@#" &
                                 results(ctr).Location & "@#" &
-                                csvString & "@#" &
-                                strXMLtags & "@#" &
-                                CInt(CType(results(ctr), Item).Importance).ToString & "@#" &
-                                CInt(CType(results(ctr), Item).Sensitivity).ToString & "@#" &
+                                categoryStr & "@#" &
+                                allDayStr & "@#" &
+                                CInt(results(ctr).Importance).ToString & "@#" &
+                                CInt(results(ctr).Sensitivity).ToString & "@#" &
                                 CInt(results(ctr).LegacyFreeBusyStatus).ToString & "@#" &
-                                CType(results(ctr), Item).ReminderMinutesBeforeStart.ToString)
+                                results(ctr).ReminderMinutesBeforeStart.ToString)
             Next
             Return New FunctionProcessResponse(RESULT_OK, sbuilder.ToString)
         Else
@@ -452,7 +450,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim error1 As Exception
         Dim appointIdStr As String = ""
         Dim ctr As Integer
-        Dim appointYearStr As String = ""
+        Dim datePartStr As String = ""
         Dim appointDateStr As String = ""
         Dim appointTimeStr As String = ""
         Dim appointDurationStr As String = ""
@@ -491,12 +489,12 @@ Public Class ExchangeFunctionProcessorEngine
             If appointDateStr.Length <> 8 Then
                 Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_PARAMS")
             Else
-                appointYearStr = appointDateStr.Substring(0, 4)
-                startYear = CInt(appointYearStr)
-                appointYearStr = appointDateStr.Substring(4, 2)
-                startMonth = CInt(appointYearStr)
-                appointYearStr = appointDateStr.Substring(6, 2)
-                startDay = CInt(appointYearStr)
+                datePartStr = appointDateStr.Substring(0, 4)
+                startYear = CInt(datePartStr)
+                datePartStr = appointDateStr.Substring(4, 2)
+                startMonth = CInt(datePartStr)
+                datePartStr = appointDateStr.Substring(6, 2)
+                startDay = CInt(datePartStr)
                 ' START_TIME of 570 gives hour 9 and minute 30. A value of 1440 or more gives
                 ' an hour of 24 or more.
                 startHour = CInt(appointTimeStr) \ 60
@@ -613,7 +611,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim freeBusyValue As Integer
         Dim reminderMins As Integer
         Dim startDate As Nullable(Of DateTime)
-        Dim difference_cat As String
+        Dim repDueByStr As String
         Dim paramName As String
         Dim error2 As Exception
 
@@ -621,20 +619,20 @@ Public Class ExchangeFunctionProcessorEngine
         ' Each flag turns True only when its parameter name appears in the request. This lets
         ' a parameter sent with an empty value be told apart from one not sent, and the flags
         ' travel to the connector paired with their values.
-        Dim error_pcc_id As Boolean = False
-        Dim error_subject As Boolean = False
-        Dim error_body As Boolean = False
-        Dim error_location As Boolean = False
-        Dim error_startDate As Boolean = False
-        Dim error_duration As Boolean = False
-        Dim error_startTime As Boolean = False
-        Dim error_attendees As Boolean = False
-        Dim error_courtId As Boolean = False
-        Dim error_freeBusy As Boolean = False
-        Dim error_repDueBy As Boolean = False
-        Dim error_repDueBy_minutes As Boolean = False
-        Dim error_importance As Boolean = False
-        Dim error_sensitivity As Boolean = False
+        Dim hasPccId As Boolean = False
+        Dim hasSubject As Boolean = False
+        Dim hasBody As Boolean = False
+        Dim hasLocation As Boolean = False
+        Dim hasStartDate As Boolean = False
+        Dim hasDuration As Boolean = False
+        Dim hasStartTime As Boolean = False
+        Dim hasAttendees As Boolean = False
+        Dim hasCourtId As Boolean = False
+        Dim hasFreeBusy As Boolean = False
+        Dim hasRepDueBy As Boolean = False
+        Dim hasRepDueByMinutes As Boolean = False
+        Dim hasImportance As Boolean = False
+        Dim hasSensitivity As Boolean = False
         Dim ctr As Integer
 
         ' Every later step uses the connector, so an engine with no mailbox stops here.
@@ -653,60 +651,60 @@ Public Class ExchangeFunctionProcessorEngine
 
                 Case "PC_CADDIE_ID"
                     pccId = whatParams(ctr).GetValue.Trim
-                    error_pcc_id = True
+                    hasPccId = True
 
                 Case "SUBJECT"
                     subject = whatParams(ctr).GetValue.Trim
-                    error_subject = True
+                    hasSubject = True
 
                 Case "BODY"
                     body = whatParams(ctr).GetValue.Trim
-                    error_body = True
+                    hasBody = True
 
                 Case "LOCATION"
                     location = whatParams(ctr).GetValue.Trim
-                    error_location = True
+                    hasLocation = True
 
                 Case "START_DATE"
                     strDate = whatParams(ctr).GetValue.Trim
-                    error_startDate = True
+                    hasStartDate = True
 
                 Case "START_TIME"
                     strTime = whatParams(ctr).GetValue.Trim
-                    error_startTime = True
+                    hasStartTime = True
 
                 Case "DURATION"
                     duration = whatParams(ctr).GetValue.Trim
-                    error_duration = True
+                    hasDuration = True
 
                 Case "ATTENDEES"
                     attendees = whatParams(ctr).GetValue.Trim
-                    error_attendees = True
+                    hasAttendees = True
 
                 Case "COURT_ID"
                     courtId = whatParams(ctr).GetValue.Trim
-                    error_courtId = True
+                    hasCourtId = True
 
                 Case "FREE_BUSY"
                     freeBusy = whatParams(ctr).GetValue.Trim
-                    error_freeBusy = True
+                    hasFreeBusy = True
 
                 Case "IMPORTANCE"
                     importance = whatParams(ctr).GetValue.Trim
-                    error_importance = True
+                    hasImportance = True
 
                 Case "SENSITIVITY"
                     sensitivity = whatParams(ctr).GetValue.Trim
-                    error_sensitivity = True
+                    hasSensitivity = True
 
                 Case "REMINDER_DUE_BY"
                     strRepDueBy = whatParams(ctr).GetValue.Trim
-                    error_repDueBy = True
+                    hasRepDueBy = True
 
                 Case "REMINDER_MINUTES"
                     ' REMINDER_MINUTES is parsed only when its value is non-empty and numeric.
                     If whatParams(ctr).GetValue.Trim.Length > 0 AndAlso IsNumeric(whatParams(ctr).GetValue) Then
-                        error_repDueBy_minutes = True
+                        hasRepDueByMinutes = True
                         reminderMins = CInt(whatParams(ctr).GetValue.Trim)
                     End If
 
@@ -714,8 +712,8 @@ Public Class ExchangeFunctionProcessorEngine
         Next
         ' A START_DATE that is sent but is not eight numeric characters fails as
         ' MISSING_APPOINTMENT_DATE. If START_DATE is absent, startDate stays Nothing and
-        ' error_startDate stays False.
-        If error_startDate = True Then
+        ' hasStartDate stays False.
+        If hasStartDate = True Then
             If strDate.Length <> 8 OrElse Not IsNumeric(strDate) Then
                 Return New FunctionProcessResponse(RESULT_ERR, "MISSING_APPOINTMENT_DATE")
             Else
@@ -734,7 +732,7 @@ Public Class ExchangeFunctionProcessorEngine
                 End If
             End If
         End If
-        If error_startTime = True Then
+        If hasStartTime = True Then
             If strTime.Length = 0 OrElse Not IsNumeric(strTime) Then
                 Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_TIME")
             Else
@@ -743,7 +741,7 @@ Public Class ExchangeFunctionProcessorEngine
                 periodStartingMins = CInt(strTime)
             End If
         End If
-        If error_duration = True Then
+        If hasDuration = True Then
             If duration.Length = 0 OrElse Not IsNumeric(duration) Then
                 Return New FunctionProcessResponse(RESULT_ERR, "INVALID_APPOINTMENT_DURATION")
             End If
@@ -753,38 +751,38 @@ Public Class ExchangeFunctionProcessorEngine
         End If
         ' A FREE_BUSY that is sent but not numeric keeps its flag True and passes 0. The same
         ' holds for IMPORTANCE and SENSITIVITY below.
-        If error_freeBusy = True AndAlso freeBusy.Length > 0 AndAlso IsNumeric(freeBusy) Then
+        If hasFreeBusy = True AndAlso freeBusy.Length > 0 AndAlso IsNumeric(freeBusy) Then
             freeBusyValue = CInt(freeBusy)
         End If
-        If error_importance = True AndAlso importance.Length > 0 AndAlso IsNumeric(importance) Then
+        If hasImportance = True AndAlso importance.Length > 0 AndAlso IsNumeric(importance) Then
             importanceValue = CInt(importance)
         End If
-        If error_sensitivity = True AndAlso sensitivity.Length > 0 AndAlso IsNumeric(sensitivity) Then
+        If hasSensitivity = True AndAlso sensitivity.Length > 0 AndAlso IsNumeric(sensitivity) Then
             sensitivityValue = CInt(sensitivity)
         End If
 
 
-        If error_repDueBy = True Then
-            difference_cat = strRepDueBy.Trim
-            If difference_cat.Length > 0 AndAlso IsNumeric(difference_cat) Then
-                repDueBy = CInt(difference_cat)
+        If hasRepDueBy = True Then
+            repDueByStr = strRepDueBy.Trim
+            If repDueByStr.Length > 0 AndAlso IsNumeric(repDueByStr) Then
+                repDueBy = CInt(repDueByStr)
                 ' A negative reminder value is made positive, so -15 becomes 15.
                 If repDueBy < 0 Then
                     repDueBy = -repDueBy
                 End If
             Else
                 ' An empty or non-numeric REMINDER_DUE_BY is treated as not sent.
-                error_repDueBy = False
+                hasRepDueBy = False
             End If
         End If
 
         Try
             ' Neither APPOINTMENTID nor PC_CADDIE_ID_IN is checked here. Both go to the
             ' connector as received, possibly empty.
-            prvConnector.SaveAppointment(appointID, pccId_in, error_pcc_id, pccId, error_startDate, startDate, error_startTime, periodStartingMins,
-                                error_duration, durationMins, error_subject, subject, error_body, body, error_location, location,
-                                error_attendees, attendees, error_freeBusy, freeBusyValue, error_importance, importanceValue, error_sensitivity,
-                                sensitivityValue, error_repDueBy, repDueBy)
+            prvConnector.SaveAppointment(appointID, pccId_in, hasPccId, pccId, hasStartDate, startDate, hasStartTime, periodStartingMins,
+                                hasDuration, durationMins, hasSubject, subject, hasBody, body, hasLocation, location,
+                                hasAttendees, attendees, hasFreeBusy, freeBusyValue, hasImportance, importanceValue, hasSensitivity,
+                                sensitivityValue, hasRepDueBy, repDueBy)
         Catch ex As Exception
             error2 = ex
         End Try
@@ -799,11 +797,11 @@ Public Class ExchangeFunctionProcessorEngine
 
     Private Function AddAppointment(ByVal whatParams() As TcpIpComLogic.FunctionParameter) As TcpIpComLogic.FunctionProcessResponse
         Dim pccID As String = ""
-        Dim apointId As String
+        Dim appointId As String
         Dim subject As String = ""
         Dim body As String = ""
         Dim location As String = ""
-        Dim calandarName As String = ""
+        Dim calendarName As String = ""
         Dim startDateStr As String = ""
         Dim startTimeStr As String = ""
         Dim durationStr As String = ""
@@ -824,22 +822,22 @@ Public Class ExchangeFunctionProcessorEngine
         Dim startDate As Date
         Dim endDate As Date
 
-        Dim error_pccID As Boolean = False
-        Dim error_calendar As Boolean = False
-        Dim error_category As Boolean = False
-        Dim error_subject As Boolean = False
-        Dim error_body As Boolean = False
-        Dim error_location As Boolean = False
-        Dim error_startDateStr As Boolean = False
-        Dim error_startTimeStr As Boolean = False
-        Dim error_duration As Boolean = False
-        Dim error_attendees As Boolean = False
-        Dim error_courtId As Boolean = False
-        Dim error_freeBusy As Boolean = False
-        Dim error_repDueBy As Boolean = False
-        Dim error_repDueBy_minutes As Boolean = False
-        Dim error_importance As Boolean = False
-        Dim error_sensitivity As Boolean = False
+        Dim hasPccId As Boolean = False
+        Dim hasCalendar As Boolean = False
+        Dim hasCategory As Boolean = False
+        Dim hasSubject As Boolean = False
+        Dim hasBody As Boolean = False
+        Dim hasLocation As Boolean = False
+        Dim hasStartDate As Boolean = False
+        Dim hasStartTime As Boolean = False
+        Dim hasDuration As Boolean = False
+        Dim hasAttendees As Boolean = False
+        Dim hasCourtId As Boolean = False
+        Dim hasFreeBusy As Boolean = False
+        Dim hasRepDueBy As Boolean = False
+        Dim hasRepDueByMinutes As Boolean = False
+        Dim hasImportance As Boolean = False
+        Dim hasSensitivity As Boolean = False
         Dim appError As Exception
         Dim paramName As String
         Dim validDate As Date
@@ -853,67 +851,67 @@ Public Class ExchangeFunctionProcessorEngine
             paramName = whatParams(ctr).GetName.Trim.ToUpper
             Select Case paramName
                 Case "PC_CADDIE_ID"
-                    error_pccID = True
+                    hasPccId = True
                     pccID = whatParams(ctr).GetValue.Trim
                 Case "CALENDAR"
-                    error_calendar = True
-                    calandarName = whatParams(ctr).GetValue.Trim
+                    hasCalendar = True
+                    calendarName = whatParams(ctr).GetValue.Trim
 
                 Case "CATEGORY"
-                    error_category = True
+                    hasCategory = True
                     category = whatParams(ctr).GetValue.Trim
 
                 Case "SUBJECT"
-                    error_subject = True
+                    hasSubject = True
                     subject = whatParams(ctr).GetValue.Trim
 
                 Case "BODY"
-                    error_body = True
+                    hasBody = True
                     body = whatParams(ctr).GetValue.Trim
 
                 Case "LOCATION"
-                    error_location = True
+                    hasLocation = True
                     location = whatParams(ctr).GetValue.Trim
 
                 Case "START_DATE"
-                    error_startDateStr = True
+                    hasStartDate = True
                     startDateStr = whatParams(ctr).GetValue.Trim
 
                 Case "START_TIME"
-                    error_startTimeStr = True
+                    hasStartTime = True
                     startTimeStr = whatParams(ctr).GetValue.Trim
 
                 Case "DURATION"
-                    error_duration = True
+                    hasDuration = True
                     durationStr = whatParams(ctr).GetValue.Trim
 
                 Case "ATTENDEES"
-                    error_attendees = True
+                    hasAttendees = True
                     attendees = whatParams(ctr).GetValue.Trim
 
                 Case "COURT_ID"
-                    error_courtId = True
+                    hasCourtId = True
                     courtId = whatParams(ctr).GetValue.Trim
 
                 Case "FREE_BUSY"
-                    error_freeBusy = True
+                    hasFreeBusy = True
                     freeBusyStr = whatParams(ctr).GetValue.Trim
 
                 Case "IMPORTANCE"
-                    error_importance = True
+                    hasImportance = True
                     importanceStr = whatParams(ctr).GetValue.Trim
 
                 Case "SENSITIVITY"
-                    error_sensitivity = True
+                    hasSensitivity = True
                     sensitivityStr = whatParams(ctr).GetValue.Trim
 
                 Case "REMINDER_DUE_BY"
-                    error_repDueBy = True
+                    hasRepDueBy = True
                     strRepDueBy = whatParams(ctr).GetValue.Trim
 
                 Case "REMINDER_MINUTES"
                     If whatParams(ctr).GetValue.Trim.Length > 0 AndAlso IsNumeric(whatParams(ctr).GetValue) Then
-                        error_repDueBy_minutes = True
+                        hasRepDueByMinutes = True
                         reminderMins = CInt(whatParams(ctr).GetValue.Trim)
                     End If
 
@@ -930,7 +928,7 @@ Public Class ExchangeFunctionProcessorEngine
         ' START_DATE, START_TIME and DURATION must all be present and numeric, and the date
         ' must be exactly eight characters. Any failure returns the single code
         ' MISSING_APPOINTMENT_DATE.
-        If Not error_startDateStr OrElse Not error_startTimeStr OrElse Not error_duration OrElse
+        If Not hasStartDate OrElse Not hasStartTime OrElse Not hasDuration OrElse
             startDateStr.Length <> 8 OrElse (Not IsNumeric(startDateStr)) OrElse
             startTimeStr.Length = 0 OrElse (Not IsNumeric(startTimeStr)) OrElse
             durationStr.Length = 0 OrElse (Not IsNumeric(durationStr)) Then
@@ -964,42 +962,42 @@ Public Class ExchangeFunctionProcessorEngine
 
         ' FREE_BUSY, IMPORTANCE and SENSITIVITY stay 0 when they are absent or not numeric.
         ' These values are passed to the connector in every case, with no presence flag.
-        If error_freeBusy = True AndAlso freeBusyStr.Length > 0 AndAlso IsNumeric(freeBusyStr) Then
+        If hasFreeBusy = True AndAlso freeBusyStr.Length > 0 AndAlso IsNumeric(freeBusyStr) Then
             freeBusy = CInt(freeBusyStr)
         End If
-        If error_importance = True AndAlso importanceStr.Length > 0 AndAlso IsNumeric(importanceStr) Then
+        If hasImportance = True AndAlso importanceStr.Length > 0 AndAlso IsNumeric(importanceStr) Then
             importance = CInt(importanceStr)
         End If
-        If error_sensitivity = True AndAlso sensitivityStr.Length > 0 AndAlso IsNumeric(sensitivityStr) Then
+        If hasSensitivity = True AndAlso sensitivityStr.Length > 0 AndAlso IsNumeric(sensitivityStr) Then
             sensitivity = CInt(sensitivityStr)
         End If
         ' A negative REMINDER_DUE_BY is made positive, so -15 becomes 15. An empty or
         ' non-numeric value clears the flag, and repDueBy then stays 0.
-        If error_repDueBy = True Then
+        If hasRepDueBy = True Then
             repDueByStr = strRepDueBy.Trim
             If repDueByStr.Length > 0 AndAlso IsNumeric(repDueByStr) Then
-                error_repDueBy = True
+                hasRepDueBy = True
                 repDueBy = CInt(repDueByStr)
                 If repDueBy < 0 Then
                     repDueBy = -repDueBy
                 End If
             Else
-                error_repDueBy = False
+                hasRepDueBy = False
             End If
         End If
         Try
             ' The connector returns the new item's id, which is sent back under the mixed-case
             ' name AppointmentId. It is written directly rather than through AddProperty, so
             ' it is neither upper-cased nor escaped.
-            apointId = prvConnector.AddAppointment(pccID, startDate, endDate, calandarName, category,
+            appointId = prvConnector.AddAppointment(pccID, startDate, endDate, calendarName, category,
                                                    subject, body, location, attendees,
-                                                   freeBusy, importance, sensitivity, error_repDueBy,
+                                                   freeBusy, importance, sensitivity, hasRepDueBy,
                                                    repDueBy)
         Catch ex As Exception
             appError = ex
         End Try
         If appError Is Nothing Then
-            Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>AppointmentId</NAME><VALUE>" & CStr(apointId) & "</VALUE></RESULTPARAM>")
+            Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>AppointmentId</NAME><VALUE>" & appointId & "</VALUE></RESULTPARAM>")
         Else
             Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
@@ -1042,34 +1040,34 @@ Public Class ExchangeFunctionProcessorEngine
         Dim paramName As String
         ' Each flag turns True only when its parameter name appears in the request. This lets
         ' a parameter sent with an empty value be told apart from one not sent.
-        Dim error_pccId As Boolean = False
-        Dim error_title As Boolean = False
-        Dim error_givenName As Boolean = False
-        Dim error_surname As Boolean = False
-        Dim error_initials As Boolean = False
-        Dim error_birthday As Boolean = False
-        Dim error_homeStreet As Boolean = False
-        Dim error_homePostCode As Boolean = False
-        Dim error_homeTown As Boolean = False
-        Dim error_homeCountry As Boolean = False
-        Dim error_homePhone As Boolean = False
-        Dim error_companyName As Boolean = False
-        Dim error_department As Boolean = False
-        Dim error_officePhone As Boolean = False
-        Dim error_companyPhone As Boolean = False
-        Dim error_faxOfficeNumber As Boolean = False
-        Dim error_mobile1 As Boolean = False
-        Dim error_mail1 As Boolean = False
-        Dim error_mail2 As Boolean = False
-        Dim error_mail3 As Boolean = False
-        Dim error_businessStreet As Boolean = False
-        Dim error_businessPostCode As Boolean = False
-        Dim error_businessTown As Boolean = False
-        Dim error_businessCountry As Boolean = False
-        Dim error_businessPhone As Boolean = False
-        Dim error_businessMobile As Boolean = False
-        Dim error_businessFax As Boolean = False
-        Dim error_businessWeb As Boolean = False
+        Dim hasPccId As Boolean = False
+        Dim hasTitle As Boolean = False
+        Dim hasGivenName As Boolean = False
+        Dim hasSurname As Boolean = False
+        Dim hasInitials As Boolean = False
+        Dim hasBirthday As Boolean = False
+        Dim hasHomeStreet As Boolean = False
+        Dim hasHomePostCode As Boolean = False
+        Dim hasHomeTown As Boolean = False
+        Dim hasHomeCountry As Boolean = False
+        Dim hasHomePhone As Boolean = False
+        Dim hasCompanyName As Boolean = False
+        Dim hasDepartment As Boolean = False
+        Dim hasOfficePhone As Boolean = False
+        Dim hasCompanyPhone As Boolean = False
+        Dim hasFaxOfficeNumber As Boolean = False
+        Dim hasMobile1 As Boolean = False
+        Dim hasMail1 As Boolean = False
+        Dim hasMail2 As Boolean = False
+        Dim hasMail3 As Boolean = False
+        Dim hasBusinessStreet As Boolean = False
+        Dim hasBusinessPostCode As Boolean = False
+        Dim hasBusinessTown As Boolean = False
+        Dim hasBusinessCountry As Boolean = False
+        Dim hasBusinessPhone As Boolean = False
+        Dim hasBusinessMobile As Boolean = False
+        Dim hasBusinessFax As Boolean = False
+        Dim hasBusinessWeb As Boolean = False
         Dim appError As Exception
         Dim ctr As Integer
 
@@ -1086,88 +1084,88 @@ Public Class ExchangeFunctionProcessorEngine
                     pccId_in = whatParams(ctr).GetValue.Trim
                 Case "PC_CADDIE_ID"
                     pccId = whatParams(ctr).GetValue.Trim
-                    error_pccId = True
+                    hasPccId = True
                 Case "TITLE"
                     title = whatParams(ctr).GetValue.Trim
-                    error_title = True
+                    hasTitle = True
                 Case "GIVEN_NAME"
                     givenName = whatParams(ctr).GetValue.Trim
-                    error_givenName = True
+                    hasGivenName = True
                 Case "INITIALS"
                     initials = whatParams(ctr).GetValue.Trim
-                    error_initials = True
+                    hasInitials = True
                 Case "SURNAME"
                     surname = whatParams(ctr).GetValue.Trim
-                    error_surname = True
+                    hasSurname = True
                 Case "BIRTHDAY"
                     birthday = whatParams(ctr).GetValue.Trim
-                    error_birthday = True
+                    hasBirthday = True
                 Case "HOME_STREET"
                     homeStreet = whatParams(ctr).GetValue.Trim
-                    error_homeStreet = True
+                    hasHomeStreet = True
                 Case "HOME_POST_CODE"
                     homePostCode = whatParams(ctr).GetValue.Trim
-                    error_homePostCode = True
+                    hasHomePostCode = True
                 Case "HOME_TOWN"
                     homeTown = whatParams(ctr).GetValue.Trim
-                    error_homeTown = True
+                    hasHomeTown = True
                 Case "HOME_COUNTRY"
                     homeCountry = whatParams(ctr).GetValue.Trim
-                    error_homeCountry = True
+                    hasHomeCountry = True
                 Case "COMPANY_NAME"
                     companyName = whatParams(ctr).GetValue.Trim
-                    error_companyName = True
+                    hasCompanyName = True
                 Case "DEPARTMENT"
                     department = whatParams(ctr).GetValue.Trim
-                    error_department = True
+                    hasDepartment = True
                 Case "PRIMARY_PHONE"
                     officePhone = whatParams(ctr).GetValue.Trim
-                    error_officePhone = True
+                    hasOfficePhone = True
                 Case "PRIMARY_FAX"
                     faxOfficeNumber = whatParams(ctr).GetValue.Trim
-                    error_faxOfficeNumber = True
+                    hasFaxOfficeNumber = True
                 Case "HOME_PHONE"
                     homePhone = whatParams(ctr).GetValue.Trim
-                    error_homePhone = True
+                    hasHomePhone = True
                 Case "MOBILE_PHONE"
                     mobile1 = whatParams(ctr).GetValue.Trim
-                    error_mobile1 = True
+                    hasMobile1 = True
                 Case "COMPANY_PHONE"
                     companyPhone = whatParams(ctr).GetValue.Trim
-                    error_companyPhone = True
+                    hasCompanyPhone = True
                 Case "MAIL_1"
                     mail1 = whatParams(ctr).GetValue.Trim
-                    error_mail1 = True
+                    hasMail1 = True
                 Case "MAIL_2"
                     mail2 = whatParams(ctr).GetValue.Trim
-                    error_mail2 = True
+                    hasMail2 = True
                 Case "MAIL_3"
                     mail3 = whatParams(ctr).GetValue.Trim
-                    error_mail3 = True
+                    hasMail3 = True
                 Case "BUSINESS_STREET"
                     businessStreet = whatParams(ctr).GetValue.Trim
-                    error_businessStreet = True
+                    hasBusinessStreet = True
                 Case "BUSINESS_POST_CODE"
                     businessPostCode = whatParams(ctr).GetValue.Trim
-                    error_businessPostCode = True
+                    hasBusinessPostCode = True
                 Case "BUSINESS_TOWN"
                     businessTown = whatParams(ctr).GetValue.Trim
-                    error_businessTown = True
+                    hasBusinessTown = True
                 Case "BUSINESS_COUNTRY"
                     businessCountry = whatParams(ctr).GetValue.Trim
-                    error_businessCountry = True
+                    hasBusinessCountry = True
                 Case "BUSINESS_PHONE"
                     businessPhone = whatParams(ctr).GetValue.Trim
-                    error_businessPhone = True
+                    hasBusinessPhone = True
                 Case "BUSINESS_MOBILE"
                     businessMobile = whatParams(ctr).GetValue.Trim
-                    error_businessMobile = True
+                    hasBusinessMobile = True
                 Case "BUSINESS_FAX"
                     businessFax = whatParams(ctr).GetValue.Trim
-                    error_businessFax = True
+                    hasBusinessFax = True
                 Case "BUSINESS_WEB"
                     businessWeb = whatParams(ctr).GetValue.Trim
-                    error_businessWeb = True
+                    hasBusinessWeb = True
             End Select
 
         Next
@@ -1178,7 +1176,7 @@ Public Class ExchangeFunctionProcessorEngine
         End If
 
         ' A BIRTHDAY that is empty, non-numeric, outside the exclusive range
-        ' 19010101..21001231 or not a real day clears error_birthday. It is then treated as
+        ' 19010101..21001231 or not a real day clears hasBirthday. It is then treated as
         ' not sent rather than reported as an error.
         If birthday.Length > 0 AndAlso IsNumeric(birthday) Then
             intDate = CInt(birthday)
@@ -1187,48 +1185,48 @@ Public Class ExchangeFunctionProcessorEngine
                     dateBirthday = GetDateFromNumber(intDate)
                 Catch ex As Exception
                     ' GetDateFromNumber throws for an impossible day such as 20230229.
-                    error_birthday = False
+                    hasBirthday = False
                 End Try
 
             Else
-                error_birthday = False
+                hasBirthday = False
             End If
         Else
-            error_birthday = False
+            hasBirthday = False
         End If
         Try
             ' Arguments are presence flag and value pairs. TITLE is sent last, out of the
             ' order used elsewhere, and PC_CADDIE_ID_IN selects the contact while PC_CADDIE_ID
             ' is a value to write.
             prvConnector.SaveContact(cid, pccId_in,
-                                     error_pccId, pccId,
-                                     error_givenName, givenName,
-                                     error_initials, initials,
-                                     error_surname, surname,
-                                     error_birthday, dateBirthday,
-                                     error_homeStreet, homeStreet,
-                                     error_homePostCode, homePostCode,
-                                     error_homeTown, homeTown,
-                                     error_homeCountry, homeCountry,
-                                     error_companyName, companyName,
-                                     error_department, department,
-                                     error_officePhone, officePhone,
-                                     error_faxOfficeNumber, faxOfficeNumber,
-                                     error_homePhone, homePhone,
-                                     error_mobile1, mobile1,
-                                     error_companyPhone, companyPhone,
-                                     error_mail1, mail1,
-                                     error_mail2, mail2,
-                                     error_mail3, mail3,
-                                     error_businessStreet, businessStreet,
-                                     error_businessPostCode, businessPostCode,
-                                     error_businessTown, businessTown,
-                                     error_businessCountry, businessCountry,
-                                     error_businessPhone, businessPhone,
-                                     error_businessMobile, businessMobile,
-                                     error_businessFax, businessFax,
-                                     error_businessWeb, businessWeb,
-                                     error_title, title)
+                                     hasPccId, pccId,
+                                     hasGivenName, givenName,
+                                     hasInitials, initials,
+                                     hasSurname, surname,
+                                     hasBirthday, dateBirthday,
+                                     hasHomeStreet, homeStreet,
+                                     hasHomePostCode, homePostCode,
+                                     hasHomeTown, homeTown,
+                                     hasHomeCountry, homeCountry,
+                                     hasCompanyName, companyName,
+                                     hasDepartment, department,
+                                     hasOfficePhone, officePhone,
+                                     hasFaxOfficeNumber, faxOfficeNumber,
+                                     hasHomePhone, homePhone,
+                                     hasMobile1, mobile1,
+                                     hasCompanyPhone, companyPhone,
+                                     hasMail1, mail1,
+                                     hasMail2, mail2,
+                                     hasMail3, mail3,
+                                     hasBusinessStreet, businessStreet,
+                                     hasBusinessPostCode, businessPostCode,
+                                     hasBusinessTown, businessTown,
+                                     hasBusinessCountry, businessCountry,
+                                     hasBusinessPhone, businessPhone,
+                                     hasBusinessMobile, businessMobile,
+                                     hasBusinessFax, businessFax,
+                                     hasBusinessWeb, businessWeb,
+                                     hasTitle, title)
         Catch ex As Exception
             appError = ex
         End Try
@@ -1246,7 +1244,7 @@ Public Class ExchangeFunctionProcessorEngine
     ''' </summary>
     Private Function GetContacts(ByVal whatParams() As TcpIpComLogic.FunctionParameter) As TcpIpComLogic.FunctionProcessResponse
         Dim dateString As String = ""
-        Dim error_pc_caddie_id As String = ""
+        Dim pccIdFilter As String = ""
         Dim paramName As String
         Dim ctr As Integer
         Dim dateUsed As Nullable(Of Date)
@@ -1257,12 +1255,12 @@ Public Class ExchangeFunctionProcessorEngine
         Dim contactFromList As Item
         Dim sublist() As String
         Dim dateInt As Integer
-        Dim hh As Integer
-        Dim mm As Integer
-        Dim ss As Integer
-        Dim hhinside As Integer
-        Dim mminside As Integer
-        Dim ssinside As Integer
+        Dim year As Integer
+        Dim month As Integer
+        Dim day As Integer
+        Dim hour As Integer
+        Dim minute As Integer
+        Dim second As Integer
 
         If prvConnector Is Nothing Then
             Return New FunctionProcessResponse(RESULT_ERR, "NOT_CONNECTED_TO_MAILBOX")
@@ -1277,7 +1275,7 @@ Public Class ExchangeFunctionProcessorEngine
                     dateString = whatParams(ctr).GetValue.Trim
 
                 Case "PC_CADDIE_ID"
-                    error_pc_caddie_id = whatParams(ctr).GetValue.Trim.ToUpper
+                    pccIdFilter = whatParams(ctr).GetValue.Trim.ToUpper
 
             End Select
         Next
@@ -1289,26 +1287,25 @@ Public Class ExchangeFunctionProcessorEngine
                 sublist(0) = sublist(0).Trim
                 If sublist(0).Length = 8 AndAlso IsNumeric(sublist(0)) Then
                     dateInt = CInt(sublist(0))
-                    ' The first part is split as yyyyMMdd: hh receives the year, mm the month
-                    ' and ss the day. For 20240315 that gives hh = 2024, mm = (20240315 -
-                    ' 20240000) \ 100 = 3 and ss = 20240315 - 20240300 = 15.
-                    hh = dateInt \ 10000
-                    mm = (dateInt - (hh * 10000)) \ 100
-                    ss = dateInt - ((hh * 10000) + (mm * 100))
+                    ' The first part is split as yyyyMMdd. For 20240315 that gives year = 2024,
+                    ' month = (20240315 - 20240000) \ 100 = 3 and day = 20240315 - 20240300 = 15.
+                    year = dateInt \ 10000
+                    month = (dateInt - (year * 10000)) \ 100
+                    day = dateInt - ((year * 10000) + (month * 100))
                     ' The time part is optional. When it is absent, not exactly six characters
-                    ' or not numeric, the inside values stay 0 and the date is used at
+                    ' or not numeric, hour, minute and second stay 0 and the date is used at
                     ' midnight with no error. A time part of 093000 gives 9, 30 and 0.
                     If sublist.Length = 2 AndAlso sublist(1).Trim.Length = 6 AndAlso IsNumeric(sublist(1)) Then
                         dateInt = CInt(sublist(1))
-                        hhinside = dateInt \ 10000
-                        mminside = (dateInt - (hhinside * 10000)) \ 100
-                        ssinside = dateInt - ((hhinside * 10000) + (mminside * 100))
+                        hour = dateInt \ 10000
+                        minute = (dateInt - (hour * 10000)) \ 100
+                        second = dateInt - ((hour * 10000) + (minute * 100))
                     End If
                     Try
                         ' The arguments are year, month, day, hour, minute and second in that
                         ' order. An impossible value such as month 13 or hour 25 makes the
                         ' constructor throw, which is reported as INVALID_DATE_FORMAT.
-                        Dim tempDate As New Date(hh, mm, ss, hhinside, mminside, ssinside)
+                        Dim tempDate As New Date(year, month, day, hour, minute, second)
                         dateUsed = tempDate
                     Catch ex As Exception
                         error1 = ex
@@ -1324,9 +1321,9 @@ Public Class ExchangeFunctionProcessorEngine
         ' An empty PC_CADDIE_ID means no filter on the id property. SET, in any letter case,
         ' asks for items that have it, and any other non-empty value asks for items that lack
         ' it.
-        If error_pc_caddie_id.Length = 0 Then
+        If pccIdFilter.Length = 0 Then
             caddieIdCheck = mdEnums.PC_CADDIE_ID_USAGETYPE.NotUsed
-        ElseIf error_pc_caddie_id.CompareTo("SET") = 0 Then
+        ElseIf pccIdFilter.CompareTo("SET") = 0 Then
             caddieIdCheck = mdEnums.PC_CADDIE_ID_USAGETYPE.PropertySet
         Else
             caddieIdCheck = mdEnums.PC_CADDIE_ID_USAGETYPE.PropertyUnset
@@ -1676,7 +1673,7 @@ Public Class ExchangeFunctionProcessorEngine
         Dim itemId As String = ""
         Dim pcc_id As String = ""
         Dim itemType As String = ""
-        Dim err_hard_delete As String = ""
+        Dim hardDeleteStr As String = ""
         Dim paramName As String
         Dim ctr As Integer
         Dim hard_delete As Boolean
@@ -1694,7 +1691,7 @@ Public Class ExchangeFunctionProcessorEngine
                 Case "ITEM_TYPE"
                     itemType = whatParams(ctr).GetValue.Trim.ToUpper
                 Case "HARD_DELETE"
-                    err_hard_delete = whatParams(ctr).GetValue.Trim
+                    hardDeleteStr = whatParams(ctr).GetValue.Trim
                 Case "PC_CADDIE_ID"
                     pcc_id = whatParams(ctr).GetValue.Trim
             End Select
@@ -1705,7 +1702,7 @@ Public Class ExchangeFunctionProcessorEngine
 
         ' Only the exact text TRUE turns on hard delete. The value is not upper-cased here,
         ' unlike USE_PROXY and READ_ONLY.
-        If err_hard_delete.Length > 0 AndAlso err_hard_delete.CompareTo("TRUE") = 0 Then
+        If hardDeleteStr.Length > 0 AndAlso hardDeleteStr.CompareTo("TRUE") = 0 Then
             hard_delete = True
         End If
         Try
@@ -2086,7 +2083,7 @@ Public Class ExchangeFunctionProcessorEngine
             appError = ex
         End Try
         If appError Is Nothing Then
-            Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>ContactId</NAME><VALUE>" & CStr(cid) & "</VALUE></RESULTPARAM>")
+            Return New FunctionProcessResponse(RESULT_OK, "<RESULTPARAM><NAME>ContactId</NAME><VALUE>" & cid & "</VALUE></RESULTPARAM>")
         Else
             Return New FunctionProcessResponse(RESULT_ERR, appError.Message)
         End If
