@@ -66,13 +66,11 @@ Public Class ClientLogMessageInfo
     ''' Both dates print as dd/MM/yyyy HH:mm:ss, on the 24-hour clock.
     ''' </summary>
     Public Function GetOutputForTrace() As String
-        Dim v As String
-        v = "From: " & prvCliIPAddr & "; " & _
+        Return "From: " & prvCliIPAddr & "; " & _
             "Event date: " & prvLogDateTime.ToString("dd/MM/yyyy HH:mm:ss") & "; " & _
             "Received date: " & prvRecDateTime.ToString("dd/MM/yyyy HH:mm:ss") & "; " & _
             "App Id: " & prvAppId & "; " & _
             "Log Type: " & prvLogType & "; " & _
             "Message: " & prvLogMsg
-        Return v
     End Function
 End Class
