@@ -12,12 +12,12 @@ Public Class RulesTests
         Assert.Equal(MessageType.Fragment, first.GetMessagePacketType)
         Assert.Equal(7, first.GetFunctionId())
         Assert.Equal(1, first.GetSequenceId)
-        Assert.False(first.IsLastMEssage)
+        Assert.False(first.IsLastMessage)
         Assert.Equal("<FUNCTION_NAME>F</FUNCTION_NAME>", first.GetMessage)
 
         Dim last As New MessagePacket("<START_FRAG><ID>7</ID><SEQ_ID>3</SEQ_ID>body<END_FUNC>ignored")
         Assert.Equal(3, last.GetSequenceId)
-        Assert.True(last.IsLastMEssage)
+        Assert.True(last.IsLastMessage)
         Assert.Equal("body", last.GetMessage)
     End Sub
 
